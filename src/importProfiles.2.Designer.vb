@@ -1,0 +1,54 @@
+Partial Class importProfiles
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents picVisu3d As PictureBox
+    Friend WithEvents btnExportGcode As Button
+    Friend WithEvents txtStats As TextBox
+    Friend WithEvents clistGcode As CheckedListBox
+    Friend WithEvents MenuStrip1 As MenuStrip
+    Friend WithEvents MenuFile As ToolStripMenuItem
+    Friend WithEvents Open As ToolStripMenuItem
+    Friend WithEvents SAVE As ToolStripMenuItem
+    Friend WithEvents MenuTools As ToolStripMenuItem
+    Friend WithEvents ClearProfiles As ToolStripMenuItem
+    Friend WithEvents DatToDxfPoly As ToolStripMenuItem
+    Friend WithEvents DatToDxfSpline As ToolStripMenuItem
+    Friend WithEvents DatToDxfPolyHD As ToolStripMenuItem
+    Friend WithEvents DatToDatHD As ToolStripMenuItem
+    Friend WithEvents DeltaWingFromLE As ToolStripMenuItem
+    Friend WithEvents calibrateKerf As ToolStripMenuItem
+    Friend WithEvents MenuHelp As ToolStripMenuItem
+    Friend WithEvents About As ToolStripMenuItem
+    Friend WithEvents Language As ToolStripMenuItem
+    Friend WithEvents pnlControls As Panel
+    Friend WithEvents TrackBar1 As TrackBar
+    Friend WithEvents btnFlipX As Button
+    Friend WithEvents btnFlipY As Button
+    Friend WithEvents txtFeedRate As TextBox
+    Friend WithEvents Label1 As Label
+    Friend WithEvents btnImportTip As Button
+    Friend WithEvents txtWingLength As TextBox
+    Friend WithEvents txtWireLength As TextBox
+    Friend WithEvents txtDihedral As TextBox
+    Friend WithEvents txtBackSweep As TextBox
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label3 As Label
+    Friend WithEvents Label4 As Label
+    Friend WithEvents Label5 As Label
+    Friend WithEvents txtStockHeight As TextBox
+    Friend WithEvents Label6 As Label
+    Friend WithEvents txtStockWidth As TextBox
+    Friend WithEvents clFlip As CheckedListBox
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents Label7 As Label
+    Friend WithEvents Label8 As Label
+    Friend WithEvents txtBottomMargin As TextBox
+    Friend WithEvents Label9 As Label
+    Friend WithEvents Label10 As Label
+    Friend WithEvents txtLeftkerf As TextBox
+    Friend WithEvents txtRightkerf As TextBox
+    Friend WithEvents Label11 As Label
+    Friend WithEvents txtStockRLMargin As TextBox
+    Friend WithEvents Label12 As Label
+    Friend WithEvents Label13 As Label
+End Class

@@ -221,9 +221,9 @@ Partial Public Class importProfiles
 
         pref.Write("Settings", "Language", Lang)
         feedRateMode = pref.Read("Settings", "FeedRateMode", "G94")
-        ' CDbl here and CStr on closing both use the current culture, so a value saved on closing
-        ' is read back the same way under the same culture.
-        GcodeSampling = CDbl(pref.Read("Settings", "GcodeSampling", "0.15"))
+        ' GetSafeDouble reads "0.15" and "0,15" alike, so a value saved on closing under any
+        ' culture reads back under any other.
+        GcodeSampling = GetSafeDouble(pref.Read("Settings", "GcodeSampling", "0.15"))
 
         ' Section and key names must be spelled exactly as in FormClosing, spaces included, or the
         ' saved values are not found.

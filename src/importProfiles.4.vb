@@ -330,6 +330,7 @@ Partial Public Class importProfiles
 
         AddHandler Open.Click, AddressOf OpenProject
         AddHandler SAVE.Click, AddressOf SaveProject
+        InitInteractivity()
     End Sub
     Private Sub picVisu3d_MouseWheel(sender As Object, e As MouseEventArgs) Handles picVisu3d.MouseWheel
         ' Only the wheel direction matters. Each notch scales the zoom by 1.1, so three notches in

@@ -8,7 +8,6 @@ Imports System.Text.RegularExpressions
 Imports clipr2 = Clipper2Lib
 Imports dxfDoc = IxMilia.Dxf
 Imports dxfEnt = IxMilia.Dxf.Entities
-Imports netDxf = netDxf
 Imports stdGeo = System.Numerics
 
 Partial Public Class importProfiles

@@ -69,7 +69,5 @@ Partial Public Class importProfiles
     Private pStartD, pEndD As Point3D
 
     Private Lang As String
-    Private lastMinY As Double
-    Private lastOffY As Double
     Private selectedCutout As List(Of Point3D)
 End Class

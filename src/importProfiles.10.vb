@@ -292,7 +292,7 @@ Partial Public Class importProfiles
                             Case "WingLength" : txtWingLength.Text = p(1)
                             Case "IsFlippedX" : Boolean.TryParse(p(1), isFlippedX)
                             Case "IsFlippedY" : Boolean.TryParse(p(1), isFlippedY)
-                            Case "WashOUt" : t = CDbl(p(1))
+                            Case "WashOUt" : t = GetSafeDouble(p(1))
                             Case "WashOutOrig" : _originalTipAngle = CDbl(p(1))
                         End Select
 

@@ -508,8 +508,8 @@ Partial Public Class importProfiles
         Dim currSpan As Double = 500
 
         ' These fields are parsed with the current culture, unlike the profile files.
-        Double.TryParse(txtWireLength.Text, currWing)
-        Double.TryParse(txtWingLength.Text, currSpan)
+        If Not Double.TryParse(txtWireLength.Text, currWing) Then currWing = 800
+        If Not Double.TryParse(txtWingLength.Text, currSpan) Then currSpan = 500
 
         ' Wire overhang on each side. Example: wire 800 and span 500 give 150, keepX_root 1.3 and
         ' keepX_tip 0.3.

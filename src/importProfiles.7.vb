@@ -227,7 +227,7 @@ Partial Public Class importProfiles
         ' DrawLines needs at least two points.
         If pts.Count < 2 Then Return
         Dim pArr = pts.Select(Function(p) New PointF(CSng((p.X - minX) * sc + offX),
-                                                      CSng((p.Y - minY) * sc + offY))).ToArray()
+                                                      CSng(picProfiles.Height - ((p.Y - minY) * sc + offY)))).ToArray()
         Using p As New Pen(c, 1.5F)
             g.DrawLines(p, pArr)
         End Using

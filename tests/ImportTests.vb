@@ -1,0 +1,107 @@
+Public Class ImportTests
+
+    ' J3: a Selig .dat picked for the root, then the tip; chord and washout prompts answered.
+    <Fact>
+    Public Sub DatImportWritesHdDxfAndLoadsBothSides()
+        Dim dir = NewFolder()
+        WriteDat(Path.Combine(dir, "naca.dat"), 0.12)
+        Dim form = OpenWindow()
+        Try
+            AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "naca.dat"), "200")
+            AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "naca.dat"), "150", "0")
+
+            Assert.True(File.Exists(Path.Combine(dir, "naca_Root_200_HD.dxf")))
+            Assert.True(File.Exists(Path.Combine(dir, "naca_Tip_150_HD.dxf")))
+            Assert.Contains("nbPoints Root:", form.txtStats.Text)
+            Assert.Contains("Tip loaded", form.txtStats.Text)
+            Assert.Equal("200.0", form.txtRootChord.Text)
+            Assert.Equal("150.0", form.txtTipChord.Text)
+            Assert.NotNull(form.picProfiles.Image)
+            Assert.NotNull(form.picVisu3d.Image)
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' J4: profile on layer 0, cutouts on layers 1 and 2, sync lines on layer 3.
+    <Fact>
+    Public Sub DxfImportReadsProfileCutoutsAndSyncPoints()
+        Dim form = LoadWing()
+        Try
+            Dim root = DirectCast(GetPrivate(form, "rootDxfData"), WingDxfData)
+            Assert.Equal(1, root.Cutouts.Count)
+            Assert.Equal(1, root.CutoutsExtrados.Count)
+            Assert.Single(root.SyncPointsExtrados)
+            Assert.Single(root.SyncPointsIntrados)
+            Assert.Contains("Tip loaded: 2 sync points, 2 cutouts.", form.txtStats.Text)
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' The rules a DXF import rests on: a tip whose cutouts differ from the root's is refused, an
+    ' unsupported entity is named, and root and tip with different sync counts are both cleared.
+    <Fact>
+    Public Sub DxfImportRefusesMismatchesAndNamesUnsupportedEntities()
+        Dim dir = NewFolder()
+        Dim form = LoadWing()
+        Try
+            WriteDxf(Path.Combine(dir, "tip3.dxf"), 150, {(1, 45.0, 1.0, 3.0), (1, 70.0, 1.0, 2.0), (2, 97.0, 3.0, 2.0)}, {75.0})
+            Dim refused = AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "tip3.dxf"))
+            Assert.Contains(refused, Function(m) m.Contains("Root and tip must have the same number of cutouts."))
+            Assert.Equal(1, DirectCast(GetPrivate(form, "tipDxfData"), WingDxfData).Cutouts.Count)
+
+            WriteDxf(Path.Combine(dir, "text.dxf"), 150, {(1, 45.0, 1.0, 3.0), (2, 97.0, 3.0, 2.0)}, {}, "  0" & vbLf & "TEXT" & vbLf & "  8" & vbLf & "0" & vbLf & "  1" & vbLf & "x" & vbLf)
+            Dim warned = AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "text.dxf"))
+            Assert.Contains(warned, Function(m) m.Contains("Unsupported DXF entities: DxfText"))
+
+            ' A tip with one sync point against the root's two: both sides are cleared.
+            Dim onTop = Airfoil(150).Take(31).OrderBy(Function(p) Math.Abs(p.X - 75)).First()
+            WriteDxf(Path.Combine(dir, "onesync.dxf"), 150, {(1, 45.0, 1.0, 3.0), (2, 97.0, 3.0, 2.0)}, {}, SyncLine(onTop.X, onTop.Y + 6, onTop.X, onTop.Y))
+            Dim mismatch = AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "onesync.dxf"))
+            Assert.Contains(mismatch, Function(m) m.Contains("2 / 1"))
+            Assert.Empty(DirectCast(GetPrivate(form, "rootPointsOriginal"), List(Of Point3D)))
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' J5: a prism wing with a hole, as an ASCII STL.
+    <Fact>
+    Public Sub StlImportFillsBothSidesAndWingBoxes()
+        Dim dir = NewFolder()
+        WriteStl(Path.Combine(dir, "wing.stl"))
+        Dim form = OpenWindow()
+        Try
+            AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "wing.stl"))
+            Assert.Equal("600.00", form.txtWingLength.Text)
+            Assert.Equal("40.00", form.txtBackSweep.Text)
+            Assert.Equal("10.00", form.txtDihedral.Text)
+            Assert.Equal("0.00", form.txtTipWashout.Text)
+            Assert.Single(DirectCast(GetPrivate(form, "rootCutoutsOriginal"), List(Of List(Of Point3D))))
+            Assert.Single(DirectCast(GetPrivate(form, "tipCutoutsOriginal"), List(Of List(Of Point3D))))
+            Assert.Equal("150.0", form.txtTipChord.Text)
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' J6: a STEP file whose curves lie on two Z planes, its name typed in the dialog.
+    <Fact>
+    Public Sub StepImportUsesLowestAndHighestPlanes()
+        Dim dir = NewFolder()
+        WriteStep(Path.Combine(dir, "wing.step"))
+        Dim form = OpenWindow()
+        Try
+            AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "wing.step"))
+            Assert.Equal("500.00", form.txtWingLength.Text)
+            Assert.Equal("40.00", form.txtBackSweep.Text)
+            Assert.Equal("10.00", form.txtDihedral.Text)
+            Assert.Equal("200.0", form.txtRootChord.Text)
+            Assert.Single(DirectCast(GetPrivate(form, "tipCutoutsOriginal"), List(Of List(Of Point3D))))
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+End Class

@@ -38,11 +38,11 @@ Public Module TestHelpers
     ''' A window with a root and a tip DXF imported (chords 200 and 150, one cutout on each surface,
     ''' sync lines at mid-chord) and a wing length of 600.
     ''' </summary>
-    Public Function LoadWing() As importProfiles
+    Public Function LoadWing(Optional keepConfig As Boolean = False) As importProfiles
         Dim dir = NewFolder()
         WriteDxf(Path.Combine(dir, "root.dxf"), 200, {(1, 60.0, 2.0, 4.0), (2, 130.0, 4.0, 3.0)}, {100.0})
         WriteDxf(Path.Combine(dir, "tip.dxf"), 150, {(1, 45.0, 1.5, 3.0), (2, 97.5, 3.0, 2.2)}, {75.0})
-        Dim form = OpenWindow()
+        Dim form = OpenWindow(keepConfig)
         AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "root.dxf"))
         AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "tip.dxf"))
         form.txtWingLength.Text = "600"

@@ -34,8 +34,9 @@ Namespace IxMilia.Stl
             End Using
 
             If data.Length >= 84 AndAlso data.Length = 84 + 50L * BitConverter.ToUInt32(data, 80) Then
-                For offset = 84 To data.Length - 50 Step 50
+                For facet = 84 To data.Length - 50 Step 50
                     ' 12 bytes of normal, then three vertices of three Singles each.
+                    Dim offset = facet
                     Dim v = Function(k As Integer) New StlVertex With {
                         .X = BitConverter.ToSingle(data, offset + 12 + 12 * k),
                         .Y = BitConverter.ToSingle(data, offset + 16 + 12 * k),

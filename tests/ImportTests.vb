@@ -60,7 +60,7 @@ Public Class ImportTests
             WriteDxf(Path.Combine(dir, "onesync.dxf"), 150, {(1, 45.0, 1.0, 3.0), (2, 97.0, 3.0, 2.0)}, {}, SyncLine(onTop.X, onTop.Y + 6, onTop.X, onTop.Y))
             Dim mismatch = AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "onesync.dxf"))
             Assert.Contains(mismatch, Function(m) m.Contains("2 / 1"))
-            Assert.Empty(DirectCast(GetPrivate(form, "rootPointsOriginal"), List(Of Point3D)))
+            Assert.Empty(Points(form, "rootPointsOriginal"))
         Finally
             CloseWindow()
         End Try
@@ -78,8 +78,8 @@ Public Class ImportTests
             Assert.Equal("40.00", form.txtBackSweep.Text)
             Assert.Equal("10.00", form.txtDihedral.Text)
             Assert.Equal("0.00", form.txtTipWashout.Text)
-            Assert.Single(DirectCast(GetPrivate(form, "rootCutoutsOriginal"), List(Of List(Of Point3D))))
-            Assert.Single(DirectCast(GetPrivate(form, "tipCutoutsOriginal"), List(Of List(Of Point3D))))
+            Assert.Single(Cutouts(form, "rootCutoutsOriginal"))
+            Assert.Single(Cutouts(form, "tipCutoutsOriginal"))
             Assert.Equal("150.0", form.txtTipChord.Text)
         Finally
             CloseWindow()
@@ -98,7 +98,7 @@ Public Class ImportTests
             Assert.Equal("40.00", form.txtBackSweep.Text)
             Assert.Equal("10.00", form.txtDihedral.Text)
             Assert.Equal("200.0", form.txtRootChord.Text)
-            Assert.Single(DirectCast(GetPrivate(form, "tipCutoutsOriginal"), List(Of List(Of Point3D))))
+            Assert.Single(Cutouts(form, "tipCutoutsOriginal"))
         Finally
             CloseWindow()
         End Try

@@ -63,6 +63,14 @@ Public Module TestHelpers
         Return target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(target)
     End Function
 
+    Public Function Points(form As importProfiles, name As String) As List(Of Point3D)
+        Return DirectCast(GetPrivate(form, name), List(Of Point3D))
+    End Function
+
+    Public Function Cutouts(form As importProfiles, name As String) As List(Of List(Of Point3D))
+        Return DirectCast(GetPrivate(form, name), List(Of List(Of Point3D)))
+    End Function
+
     Public Sub SetPrivate(target As Object, name As String, value As Object)
         target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(target, value)
     End Sub

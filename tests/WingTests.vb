@@ -5,14 +5,6 @@ Public Class WingTests
 
     Private Shared ReadOnly PreviewPath As String = Path.Combine(Path.GetTempPath(), "wihowi_preview.nc")
 
-    Private Shared Function Points(form As importProfiles, name As String) As List(Of Point3D)
-        Return DirectCast(GetPrivate(form, name), List(Of Point3D))
-    End Function
-
-    Private Shared Function Cutouts(form As importProfiles, name As String) As List(Of List(Of Point3D))
-        Return DirectCast(GetPrivate(form, name), List(Of List(Of Point3D)))
-    End Function
-
     ' J7: sweep moves the tip back, dihedral raises it and the stock grows with it.
     <Fact>
     Public Sub EditingTheWingRecomputesProfilesAndStock()
@@ -58,7 +50,7 @@ Public Class WingTests
             Application.DoEvents()
             Dim preview = File.ReadAllText(PreviewPath)
             Assert.Contains("M3 S380", preview)
-            Assert.True(DirectCast(GetPrivate(form, "gcodePathG"), List(Of Point3D)).Count > 100)
+            Assert.True(Points(form, "gcodePathG").Count > 100)
 
             Dim shown = AnswerDialogs(Sub() form.btnExportGcode.PerformClick(), Path.Combine(dir, "wing.nc"))
             Assert.Equal(preview, File.ReadAllText(Path.Combine(dir, "wing.nc")))

@@ -5,7 +5,8 @@ Public Class WingTests
 
     Private Shared ReadOnly PreviewPath As String = Path.Combine(Path.GetTempPath(), "wihowi_preview.nc")
 
-    ' J7: sweep moves the tip back, dihedral raises it and the stock grows with it.
+    ' J7: sweep moves the tip back, dihedral raises it and the stock grows with it; the left kerf
+    ' widens the root by half the kerf on each side.
     <Fact>
     Public Sub EditingTheWingRecomputesProfilesAndStock()
         Dim form = LoadWing()
@@ -17,6 +18,10 @@ Public Class WingTests
             Assert.Equal(tipLeadingEdge + 30, Points(form, "tipExtrados").Min(Function(p) p.X), 3)
             Assert.True(Double.Parse(form.txtStockHeight.Text, CultureInfo.InvariantCulture) > height)
             Assert.Contains("(Backsweep: 30 mm) (Dihedral: 5 deg)", File.ReadAllText(PreviewPath))
+            Dim rootWidth = Function() Points(form, "rootExtrados").Max(Function(p) p.X) - Points(form, "rootExtrados").Min(Function(p) p.X)
+            Dim unkerfed = rootWidth()
+            form.txtLeftkerf.Text = "1"
+            Assert.Equal(unkerfed + 1, rootWidth(), 1)
         Finally
             CloseWindow()
         End Try

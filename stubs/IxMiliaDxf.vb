@@ -98,13 +98,14 @@ Namespace IxMilia.Dxf.Entities
         End Function
 
         ''' <summary>
-        ''' Sets X, Y or Z of p when code is base, base + 10 or base + 20.
+        ''' p with X, Y or Z set when code is base, base + 10 or base + 20.
         ''' </summary>
-        Protected Shared Sub ReadCoordinate(ByRef p As DxfPoint, base As Integer, code As Integer, value As String)
+        Protected Shared Function ReadCoordinate(p As DxfPoint, base As Integer, code As Integer, value As String) As DxfPoint
             If code = base Then p.X = Num(value)
             If code = base + 10 Then p.Y = Num(value)
             If code = base + 20 Then p.Z = Num(value)
-        End Sub
+            Return p
+        End Function
     End Class
 
     Public Class DxfText : Inherits DxfEntity : End Class
@@ -120,10 +121,8 @@ Namespace IxMilia.Dxf.Entities
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
-            Dim a = P1, b = P2
-            ReadCoordinate(a, 10, code, value)
-            ReadCoordinate(b, 11, code, value)
-            P1 = a : P2 = b
+            P1 = ReadCoordinate(P1, 10, code, value)
+            P2 = ReadCoordinate(P2, 11, code, value)
         End Sub
     End Class
 
@@ -134,9 +133,7 @@ Namespace IxMilia.Dxf.Entities
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
-            Dim c = Center
-            ReadCoordinate(c, 10, code, value)
-            Center = c
+            Center = ReadCoordinate(Center, 10, code, value)
             If code = 40 Then Radius = Num(value)
         End Sub
     End Class
@@ -167,10 +164,8 @@ Namespace IxMilia.Dxf.Entities
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
-            Dim c = Center, m = MajorAxis
-            ReadCoordinate(c, 10, code, value)
-            ReadCoordinate(m, 11, code, value)
-            Center = c : MajorAxis = m
+            Center = ReadCoordinate(Center, 10, code, value)
+            MajorAxis = ReadCoordinate(MajorAxis, 11, code, value)
             If code = 40 Then MinorAxisRatio = Num(value)
         End Sub
     End Class
@@ -181,9 +176,7 @@ Namespace IxMilia.Dxf.Entities
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
-            Dim l = Location
-            ReadCoordinate(l, 10, code, value)
-            Location = l
+            Location = ReadCoordinate(Location, 10, code, value)
         End Sub
     End Class
 
@@ -217,9 +210,7 @@ Namespace IxMilia.Dxf.Entities
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
-            Dim l = Location
-            ReadCoordinate(l, 10, code, value)
-            Location = l
+            Location = ReadCoordinate(Location, 10, code, value)
             If code = 42 Then Bulge = Num(value)
         End Sub
     End Class
@@ -246,9 +237,7 @@ Namespace IxMilia.Dxf.Entities
                 Case 11 : FitPoints.Add(New DxfPoint With {.X = Num(value)})
                 Case 21, 31
                     If FitPoints.Count > 0 Then
-                        Dim p = FitPoints.Last()
-                        ReadCoordinate(p, 11, code, value)
-                        FitPoints(FitPoints.Count - 1) = p
+                        FitPoints(FitPoints.Count - 1) = ReadCoordinate(FitPoints.Last(), 11, code, value)
                     End If
             End Select
         End Sub

@@ -293,7 +293,7 @@ Partial Public Class importProfiles
                             Case "IsFlippedX" : Boolean.TryParse(p(1), isFlippedX)
                             Case "IsFlippedY" : Boolean.TryParse(p(1), isFlippedY)
                             Case "WashOUt" : t = GetSafeDouble(p(1))
-                            Case "WashOutOrig" : _originalTipAngle = CDbl(p(1))
+                            Case "WashOUtOrig" : _originalTipAngle = GetSafeDouble(p(1))
                         End Select
 
 
@@ -331,10 +331,8 @@ Partial Public Class importProfiles
             ' 2. Finalisation du chargement
             _isUpdating = True ' Bloque les événements TextChanged
 
-            ' On synchronise le champ texte et la variable mémoire
-            _originalTipAngle = GetSafeDouble(CStr(t))
-            ' After the line above, the field and _originalTipAngle both hold the saved washout t.
-            ' Any WashOutOrig value read in the loop is replaced.
+            ' The field gets the saved washout t; _originalTipAngle keeps the WashOUtOrig value
+            ' read in the loop.
             txtTipWashout.Text = t.ToString()
 
 

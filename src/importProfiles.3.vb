@@ -49,6 +49,8 @@ Partial Public Class importProfiles
                                 Double.TryParse(InputBox(My.Resources.Resource.Washout, My.Resources.Resource.WashoutTip, "0"), currentWashout)
                                 txtTipWashout.Text = currentWashout.ToString()
                             End If
+                            ' The HD DXF below is built with this washout, so it is the tip's own angle.
+                            _originalTipAngle = currentWashout
                         End If
 
                         ' 3. CONVERSION STRICTE (Force le nombre de points = profileSampling)

@@ -8,10 +8,15 @@ Partial Public Class importProfiles
         Dim rootSyncInt As New List(Of Point3D)
         Dim tipSyncInt As New List(Of Point3D)
 
-        ' With no profile at all, only the preview is cleared, and the stored lists keep their
-        ' previous contents.
+        ' With no profile at all, the previews, the stored lists, the preview program and the
+        ' stock boxes are cleared.
         If rootPointsOriginal.Count = 0 AndAlso tipPointsOriginal.Count = 0 Then
             picProfiles.Image = Nothing
+            rootExtrados.Clear() : rootIntrados.Clear() : tipExtrados.Clear() : tipIntrados.Clear()
+            pathRoot.Clear() : pathTip.Clear() : gcodePathG.Clear() : gcodePathD.Clear()
+            IO.File.Delete(IO.Path.Combine(IO.Path.GetTempPath(), "wihowi_preview.nc"))
+            UpdateStockSizeDisplay()
+            Draw3DView()
             Exit Sub
         End If
 
@@ -439,6 +444,9 @@ Partial Public Class importProfiles
             MessageBox.Show(My.Resources.Resource.kerfTooBigForCutout, My.Resources.Resource.SynchronisationPb, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
+        ' The stock size is taken before the flip, which mirrors about it.
+        UpdateStockSizeDisplay()
+
         ' Mirror flips AFTER synchronization and path generation!
         If isFlippedX OrElse isFlippedY Then
             Dim sW As Double = GetSafeDouble(txtStockWidth.Text)
@@ -465,8 +473,6 @@ Partial Public Class importProfiles
             TrackBar1.Maximum = pathRoot.Count - 1
             TrackBar1.Enabled = True
         End If
-
-        UpdateStockSizeDisplay()
 
         ' The span is never below 500.
         wingSpan = Math.Max(500.0, GetSafeDouble(txtWingLength.Text))

@@ -8,8 +8,10 @@ Public Class FileTests
         Dim form = LoadWing()
         Try
             form.txtBackSweep.Text = "30"
+            form.txtTipWashout.Text = "3"
             Dim root = Points(form, "rootPointsOriginal").ToList()
             Dim tipExtrados = Points(form, "tipExtrados").ToList()
+            Dim preview = PreviewLines()
             AnswerDialogs(Sub() form.SAVE.PerformClick(), file)
             Assert.Contains("BackSweep=30", IO.File.ReadAllLines(file))
 
@@ -21,6 +23,8 @@ Public Class FileTests
             Assert.Single(DirectCast(GetPrivate(form, "tipDxfData"), WingDxfData).SyncPointsIntrados)
             Assert.Single(Cutouts(form, "rootCutoutsExtradosOriginal"))
             Assert.Equal(tipExtrados.Count, Points(form, "tipExtrados").Count)
+            Assert.Equal(tipExtrados(5).Y, Points(form, "tipExtrados")(5).Y, 6)
+            Assert.Equal(preview, PreviewLines())
         Finally
             CloseWindow()
         End Try
@@ -42,6 +46,11 @@ Public Class FileTests
             Assert.Equal("0", form.txtRootChord.Text)
             Assert.False(form.txtRootChord.ReadOnly)
             Assert.False(CBool(GetPrivate(form, "isStockLocked")))
+            Assert.Empty(Points(form, "tipExtrados"))
+            Assert.Null(form.picVisu3d.Image)
+            Assert.Equal("0.00", form.txtStockWidth.Text)
+            Dim shown = AnswerDialogs(Sub() form.btnExportGcode.PerformClick(), Path.Combine(NewFolder(), "cleared.nc"))
+            Assert.Contains(shown, Function(m) m.Contains("Please select an export mode"))
         Finally
             CloseWindow()
         End Try

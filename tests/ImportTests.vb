@@ -8,7 +8,7 @@ Public Class ImportTests
         Dim form = OpenWindow()
         Try
             AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "naca.dat"), "200")
-            AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "naca.dat"), "150", "0")
+            AnswerDialogs(Sub() form.btnImportTip.PerformClick(), Path.Combine(dir, "naca.dat"), "150", "2")
 
             Assert.True(File.Exists(Path.Combine(dir, "naca_Root_200_HD.dxf")))
             Assert.True(File.Exists(Path.Combine(dir, "naca_Tip_150_HD.dxf")))
@@ -18,6 +18,13 @@ Public Class ImportTests
             Assert.Equal("150.0", form.txtTipChord.Text)
             Assert.NotNull(form.picProfiles.Image)
             Assert.NotNull(form.picVisu3d.Image)
+
+            ' The washout answered at the prompt turns the tip once, and the box shows it.
+            Dim tipAngle = Function() CDbl(CallPrivate(form, "GetProfileAngle", Points(form, "tipExtrados")))
+            Assert.Equal("2.0", form.txtTipWashout.Text)
+            Assert.Equal(2.0, tipAngle(), 1)
+            form.txtTipWashout.Text = "5"
+            Assert.Equal(5.0, tipAngle(), 1)
         Finally
             CloseWindow()
         End Try

@@ -28,6 +28,13 @@ Public Module TestHelpers
         WiHoWi.My.MyProject.Forms.importProfiles = Nothing
     End Sub
 
+    ''' <summary>
+    ''' The preview program in the temp folder, without its "(Generated: ...)" time line.
+    ''' </summary>
+    Public Function PreviewLines() As String()
+        Return File.ReadAllLines(Path.Combine(Path.GetTempPath(), "wihowi_preview.nc")).Where(Function(l) Not l.StartsWith("(Generated")).ToArray()
+    End Function
+
     Public ReadOnly Property ConfigPath As String
         Get
             Return Path.Combine(Application.StartupPath, "config.ini")

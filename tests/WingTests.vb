@@ -40,6 +40,11 @@ Public Class WingTests
             Assert.Equal(height - before.Max(Function(p) p.Y), flipped.Min(Function(p) p.Y), 3)
             form.btnFlipX.PerformClick()
             Assert.Equal(width - before.Max(Function(p) p.X), Points(form, "pathRoot").Min(Function(p) p.X), 3)
+            ' A change while flipped mirrors about the new stock width at once, in the program too.
+            form.txtBackSweep.Text = "80"
+            Dim preview = PreviewLines()
+            CallPrivate(form, "UpdateFinalPaths")
+            Assert.Equal(preview, PreviewLines())
         Finally
             CloseWindow()
         End Try

@@ -127,9 +127,11 @@ Public Class DxfReader
                 ' --- 6. DxfEllipse ---
             ElseIf TypeOf entity Is DxfEllipse Then
                 Dim ellipse As DxfEllipse = CType(entity, DxfEllipse)
-                ' The major axis is a vector from the centre; its length is the semi-major radius.
+                ' The major axis is a vector from the centre; its length is the semi-major radius and
+                ' its direction turns the ellipse.
                 Dim major As Double = Math.Sqrt(ellipse.MajorAxis.X ^ 2 + ellipse.MajorAxis.Y ^ 2)
-                currentProfil = DiscretizeEllipse(ellipse.Center.X, ellipse.Center.Y, major, major * ellipse.MinorAxisRatio, profileSampling)
+                currentProfil = DiscretizeEllipse(ellipse.Center.X, ellipse.Center.Y, major, major * ellipse.MinorAxisRatio, profileSampling,
+                                                  Math.Atan2(ellipse.MajorAxis.Y, ellipse.MajorAxis.X), ellipse.StartParameter, ellipse.EndParameter)
 
                 ' --- 7. DxfModelPoint ---
             ElseIf TypeOf entity Is DxfModelPoint Then
@@ -380,7 +382,8 @@ Public Class DxfReader
         Return res
     End Function
 
-    Private Shared Function DiscretizeEllipse(ByVal x As Double, ByVal y As Double, ByVal rMaj As Double, ByVal rMin As Double, ByVal sampling As Double) As List(Of Point3D)
+    Private Shared Function DiscretizeEllipse(ByVal x As Double, ByVal y As Double, ByVal rMaj As Double, ByVal rMin As Double, ByVal sampling As Double,
+                                              ByVal rotation As Double, ByVal startParam As Double, ByVal endParam As Double) As List(Of Point3D)
         Dim res As New List(Of Point3D)
         ' Approximation de Ramanujan pour le périmètre
         Dim h = Math.Pow(rMaj - rMin, 2) / Math.Pow(rMaj + rMin, 2)
@@ -388,9 +391,14 @@ Public Class DxfReader
         Dim n As Integer = CInt(Math.Ceiling(perimeter / sampling))
         If n < 40 Then n = 40
 
+        ' The parameter runs counterclockwise from start to end, as for arcs; equal parameters
+        ' give the whole ellipse.
+        Dim sweep = endParam - startParam
+        If sweep <= 0 Then sweep += 2 * Math.PI
         For i As Integer = 0 To n
-            Dim t As Double = (2 * Math.PI * i) / n
-            res.Add(New Point3D(x + rMaj * Math.Cos(t), y + rMin * Math.Sin(t), 0))
+            Dim t As Double = startParam + (sweep * i) / n
+            Dim u As Double = rMaj * Math.Cos(t), v As Double = rMin * Math.Sin(t)
+            res.Add(New Point3D(x + u * Math.Cos(rotation) - v * Math.Sin(rotation), y + u * Math.Sin(rotation) + v * Math.Cos(rotation), 0))
         Next
         Return res
     End Function

@@ -461,8 +461,9 @@ Partial Public Class importProfiles
             Dim entryIdx As Integer = 0
 
             ' Holds the highest root Y found so far; the strict > keeps the first of equal maxima.
+            ' Only indexes the tip also has are searched, since the tip entry point shares it.
             Dim minDeltaY As Double = curRoot(0).Y
-            For k As Integer = 1 To curRoot.Count - 1
+            For k As Integer = 1 To Math.Min(curRoot.Count, curTip.Count) - 1
                 If curRoot(k).Y > minDeltaY Then
                     minDeltaY = curRoot(k).Y
                     entryIdx = k
@@ -552,11 +553,14 @@ Partial Public Class importProfiles
                         ' Inverse-time feed: F is feedBase divided by the four-axis step length,
                         ' so the combined speed of all four axes equals feedBase. Example:
                         ' feedBase 300 and a 2.0 step give F150.0000, i.e. 1/150 minute. Steps of
-                        ' 0.0001 or less get no F word.
+                        ' 0.0001 or less, such as the closing point of a closed cutout, move
+                        ' nothing and are not written.
                         Dim distStep As Double = Math.Sqrt(Math.Pow(xR_step - lastX, 2) + Math.Pow(yR_step - lastY, 2) + Math.Pow(xT_step - lastA, 2) + Math.Pow(yT_step - lastZ, 2))
                         If distStep > 0.0001 Then
                             Dim inverseTimeValue As Double = feedBase / distStep
                             fStr = String.Format(CultureInfo.InvariantCulture, " F{0:F4}", inverseTimeValue)
+                        Else
+                            Continue For
                         End If
                     End If
 
@@ -712,7 +716,8 @@ Partial Public Class importProfiles
             doc.Save(System.IO.Path.ChangeExtension(fullPath, "_spline.dxf"))
 
             Return True
-        Catch
+        Catch ex As Exception When TypeOf ex IsNot IO.IOException AndAlso TypeOf ex IsNot UnauthorizedAccessException
+            ' A file that cannot be read or written is the caller's critical error, not a bad DAT.
             Return False
         End Try
     End Function

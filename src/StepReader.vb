@@ -65,6 +65,14 @@ Public Class StepReader
             Dim tempCurves As New Dictionary(Of Double, List(Of List(Of Point3D)))
             Dim tempCircles As New Dictionary(Of Double, List(Of List(Of Point3D)))
 
+            ' Circles that an edge trims between two different vertices are arcs of an outline,
+            ' drawn with that edge below, and not holes.
+            Dim cerclesCoupes As New HashSet(Of String)
+            For Each valeur As String In dictSimple.Values
+                Dim mArete = Regex.Match(valeur, "^EDGE_CURVE\('[^']*',(#[0-9]+),(#[0-9]+),(#[0-9]+)")
+                If mArete.Success AndAlso mArete.Groups(1).Value <> mArete.Groups(2).Value Then cerclesCoupes.Add(mArete.Groups(3).Value)
+            Next
+
             ' A. TRAITEMENT DES CERCLES (Trous de flèche)
             For Each key As String In dictSimple.Keys
                 Dim value As String = dictSimple(key)
@@ -72,7 +80,7 @@ Public Class StepReader
                 If value.Contains("CIRCLE") Then
                     ' Use regex to extract axis and radius
                     Dim mCirc = Regex.Match(value, "CIRCLE\(.*?,(#[0-9]+),([0-9\.]+)\)")
-                    If mCirc.Success Then
+                    If mCirc.Success AndAlso Not cerclesCoupes.Contains(key) Then
                         Dim axisPlacementId = mCirc.Groups(1).Value
                         Dim radius = Double.Parse(mCirc.Groups(2).Value, CultureInfo.InvariantCulture)
                         Dim center As Point3D
@@ -141,6 +149,20 @@ Public Class StepReader
                                 End If
                             End If
                         Next
+
+                        ' An edge on a spline or a polyline is drawn by that curve's own entity,
+                        ' and one on a trimmed circle by its arc, so neither keeps the straight
+                        ' chord between its vertices.
+                        Dim mArete = Regex.Match(value, "^EDGE_CURVE\('[^']*',#[0-9]+,#[0-9]+,(#[0-9]+),\.([TF])\.")
+                        If mArete.Success AndAlso dictSimple.ContainsKey(mArete.Groups(1).Value) Then
+                            Dim courbe As String = dictSimple(mArete.Groups(1).Value)
+                            If courbe.Contains("B_SPLINE") OrElse courbe.Contains("POLYLINE") Then
+                                vraiIdsPoint.Clear()
+                            ElseIf courbe.StartsWith("CIRCLE") AndAlso vraiIdsPoint.Count = 2 Then
+                                listePointCourbe = ArcDeCercle(courbe, dictSimple, dictPoints, dictPoints(vraiIdsPoint(0)), dictPoints(vraiIdsPoint(1)), mArete.Groups(2).Value = "T")
+                                vraiIdsPoint.Clear()
+                            End If
+                        End If
                     End If
 
                     ' Une fois que "vraiIdsPoint" contient les passages matriciels, on remplit !
@@ -159,18 +181,33 @@ Public Class StepReader
             ).ToList()
 
                         ' MODIFICATION ICI : Vérification B-Spline
-                        If value.Contains("B_SPLINE") AndAlso listeForme.Count > 3 Then
+                        If value.Contains("B_SPLINE") AndAlso listeForme.Count > 2 Then
                             ' Extraction du degré depuis la ligne value
                             Dim degree As Integer = 3
                             ' Adapter la regex si besoin
-                            Dim mDeg = Regex.Match(value, "(?:B_SPLINE_CURVE_WITH_KNOTS|RATIONAL_B_SPLINE_CURVE)\s*\(\s*'[^']*'\s*,\s*([0-9]+)")
+                            ' A rational curve is a complex entity, whose B_SPLINE_CURVE part has no
+                            ' name before the degree.
+                            Dim mDeg = Regex.Match(value, "(?:(?:B_SPLINE_CURVE_WITH_KNOTS|RATIONAL_B_SPLINE_CURVE)\s*\(\s*'[^']*'\s*,|B_SPLINE_CURVE\()\s*([0-9]+)")
                             ' The degree defaults to 3 when the pattern does not match, and degree
                             ' 1 keeps the control points as a polyline.
                             If mDeg.Success Then degree = Integer.Parse(mDeg.Groups(1).Value)
 
                             If degree > 1 Then
+                                ' The file's knots, each repeated by its multiplicity, and the weights
+                                ' of a rational curve.
+                                Dim noeuds As List(Of Double) = Nothing
+                                Dim mNoeuds = Regex.Match(value, "\(([0-9,]+)\),\(([-+0-9.,E]+)\),\.[A-Z_]+\.\)")
+                                If mNoeuds.Success Then
+                                    noeuds = New List(Of Double)
+                                    Dim multiplicites = mNoeuds.Groups(1).Value.Split(","c), valeurs = mNoeuds.Groups(2).Value.Split(","c)
+                                    For k As Integer = 0 To Math.Min(multiplicites.Length, valeurs.Length) - 1
+                                        noeuds.AddRange(Enumerable.Repeat(Double.Parse(valeurs(k), CultureInfo.InvariantCulture), Integer.Parse(multiplicites(k))))
+                                    Next
+                                End If
+                                Dim mPoids = Regex.Match(value, "RATIONAL_B_SPLINE_CURVE\(\(([-+0-9.,E]+)\)\)")
+                                Dim poids = If(mPoids.Success, mPoids.Groups(1).Value.Split(","c).Select(Function(w) Double.Parse(w, CultureInfo.InvariantCulture)).ToList(), Nothing)
                                 ' Échantillonnage strict et figé (100 points)
-                                listeForme = EvaluateBSplineDeBoorExact(listeForme, degree, 100)
+                                listeForme = EvaluateBSplineDeBoorExact(listeForme, degree, 100, noeuds, poids)
                             End If
                         End If
 
@@ -299,7 +336,10 @@ Public Class StepReader
                 SyncAndResampleCutouts(rootGeom.Cutouts, tipGeom.Cutouts)
             End If
         Catch ex As Exception
-            ' Tolérance de crash
+            ' A failure is reported, and the caller gets empty geometry rather than half-built
+            ' geometry.
+            MessageBox.Show(ex.Message, My.Resources.Resource._Error, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return (New WingDxfData(), New WingDxfData(), 0.0)
         End Try
 
         Return (rootGeom, tipGeom, envergurePhysique)
@@ -592,12 +632,42 @@ Public Class StepReader
         Return Math.Pow(p1.X - p2.X, 2) + Math.Pow(p1.Y - p2.Y, 2)
     End Function
 
+    ''' <summary>
+    ''' The arc of a STEP CIRCLE from a to b, in 61 points like a whole circle. It runs counterclockwise
+    ''' seen from above when the circle's axis points up, clockwise when it points down, and the
+    ''' other way round when the edge runs against the circle's sense.
+    ''' </summary>
+    Private Shared Function ArcDeCercle(ByVal cercle As String, ByVal dictSimple As Dictionary(Of String, String), ByVal dictPoints As Dictionary(Of String, Point3D),
+                                        ByVal a As Point3D, ByVal b As Point3D, ByVal memeSens As Boolean) As List(Of Point3D)
+        Dim arc As New List(Of Point3D)
+        Dim mCirc = Regex.Match(cercle, "CIRCLE\(.*?,(#[0-9]+),([0-9\.]+)\)")
+        If Not mCirc.Success OrElse Not dictSimple.ContainsKey(mCirc.Groups(1).Value) Then Return arc
+        Dim mAxis = Regex.Match(dictSimple(mCirc.Groups(1).Value), "AXIS2_PLACEMENT_3D\(.*?,(#[0-9]+),?(#[0-9]+)?")
+        If Not mAxis.Success OrElse Not dictPoints.ContainsKey(mAxis.Groups(1).Value) Then Return arc
+
+        Dim centre = dictPoints(mAxis.Groups(1).Value)
+        Dim rayon = Double.Parse(mCirc.Groups(2).Value, CultureInfo.InvariantCulture)
+        Dim axeZ As String = "1"
+        If dictSimple.ContainsKey(mAxis.Groups(2).Value) Then axeZ = Regex.Match(dictSimple(mAxis.Groups(2).Value), ",([-+0-9.E]+)\)\)$").Groups(1).Value
+
+        Dim debut = Math.Atan2(a.Y - centre.Y, a.X - centre.X)
+        Dim balayage = Math.Atan2(b.Y - centre.Y, b.X - centre.X) - debut
+        If balayage <= 0 Then balayage += 2 * Math.PI
+        If (Double.Parse(axeZ, CultureInfo.InvariantCulture) >= 0) <> memeSens Then balayage -= 2 * Math.PI
+        For pas = 0 To 60
+            Dim rad = debut + balayage * pas / 60
+            arc.Add(New Point3D(centre.X + rayon * Math.Cos(rad), centre.Y + rayon * Math.Sin(rad), centre.Z))
+        Next
+        Return arc
+    End Function
+
     ' B-SPLINE 
     ' courbe 100% mathématique reprovenant même la fonction interne de Solidworks B_SPLINE (100 pts)
     ' B-SPLINE EXACTE (Cox-de Boor)
     ''' Évaluation exacte d'une courbe B-Spline via la formule de Cox-de Boor.
     ''' Zéro line-fitting. Zéro arc de cercle forcé. 100% Mathématique pur.
-    Private Shared Function EvaluateBSplineDeBoorExact(ByVal controlPoints As List(Of Point3D), ByVal degree As Integer, ByVal subdivisions As Integer) As List(Of Point3D)
+    Private Shared Function EvaluateBSplineDeBoorExact(ByVal controlPoints As List(Of Point3D), ByVal degree As Integer, ByVal subdivisions As Integer,
+                                                       Optional ByVal fileKnots As List(Of Double) = Nothing, Optional ByVal weights As List(Of Double) = Nothing) As List(Of Point3D)
         Dim result As New List(Of Point3D)
         Dim n As Integer = controlPoints.Count
 
@@ -609,11 +679,15 @@ Public Class StepReader
         If p < 1 Then Return controlPoints
 
         ' 2. Construction du vecteur de noeuds (Uniform Clamped)
-        ' [0, 0, ..., 1, 1, ..., 1] avec répétition du degré p aux extrémités
+        ' [0, 0, ..., 1, 1, ..., 1] avec répétition du degré p aux extrémités. The file's knots
+        ' take its place when their count fits, rescaled so the curve runs from 0 to 1.
         Dim numKnots As Integer = n + p + 1
         Dim knots(numKnots - 1) As Double
+        Dim useFileKnots As Boolean = fileKnots IsNot Nothing AndAlso fileKnots.Count = numKnots AndAlso fileKnots(n) > fileKnots(p)
         For i As Integer = 0 To numKnots - 1
-            If i <= p Then
+            If useFileKnots Then
+                knots(i) = (fileKnots(i) - fileKnots(p)) / (fileKnots(n) - fileKnots(p))
+            ElseIf i <= p Then
                 knots(i) = 0.0
             ElseIf i >= numKnots - 1 - p Then
                 knots(i) = 1.0
@@ -641,10 +715,12 @@ Public Class StepReader
                 k += 1
             End While
 
-            ' B. Initialiser les points de travail de De Boor
+            ' B. Initialiser les points de travail de De Boor, in homogeneous form: X and Y times the
+            ' weight, and the weight in Z (1 when the file gives none).
             Dim dSlots As New List(Of Point3D)
             For j As Integer = 0 To p
-                dSlots.Add(controlPoints(k - p + j))
+                Dim w As Double = If(weights IsNot Nothing AndAlso weights.Count = n, weights(k - p + j), 1.0)
+                dSlots.Add(New Point3D(controlPoints(k - p + j).X * w, controlPoints(k - p + j).Y * w, w))
             Next
 
             ' C. Appliquer la formule récursive (Algorithme de De Boor)
@@ -660,12 +736,13 @@ Public Class StepReader
 
                     Dim x = (1.0 - alpha) * dSlots(iter - 1).X + alpha * dSlots(iter).X
                     Dim y = (1.0 - alpha) * dSlots(iter - 1).Y + alpha * dSlots(iter).Y
-                    dSlots(iter) = New Point3D(x, y, 0)
+                    Dim z = (1.0 - alpha) * dSlots(iter - 1).Z + alpha * dSlots(iter).Z
+                    dSlots(iter) = New Point3D(x, y, z)
                 Next
             Next
 
-            ' Ajout de l'échantillon final calculé
-            result.Add(dSlots(p))
+            ' Ajout de l'échantillon final calculé, divided back by its weight
+            result.Add(New Point3D(dSlots(p).X / dSlots(p).Z, dSlots(p).Y / dSlots(p).Z, 0))
         Next
 
         Return result

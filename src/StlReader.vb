@@ -17,9 +17,9 @@ Public Class StlReader
             ' An empty mesh yields two empty profiles and a length of zero.
             If triangles Is Nothing OrElse triangles.Count = 0 Then Return (rootP, tipP, 0)
 
-            ' 1. Déterminer les Z-tips automatiquement
-            Dim zMin = triangles.Min(Function(t) t.Vertex1.Z)
-            Dim zMax = triangles.Max(Function(t) t.Vertex1.Z)
+            ' 1. Déterminer les Z-tips automatiquement (sur les trois sommets)
+            Dim zMin = triangles.Min(Function(t) Math.Min(t.Vertex1.Z, Math.Min(t.Vertex2.Z, t.Vertex3.Z)))
+            Dim zMax = triangles.Max(Function(t) Math.Max(t.Vertex1.Z, Math.Max(t.Vertex2.Z, t.Vertex3.Z)))
             ' The span is taken along Z, so the mesh must have its span on the Z axis.
             wingLen = Math.Abs(zMax - zMin)
             If importProfiles.txtWingLength IsNot Nothing Then
@@ -98,10 +98,12 @@ Public Class StlReader
                 SyncAndResampleCutouts(rootP.Cutouts, tipP.Cutouts)
             End If
         Catch ex As Exception
+            ' A failure is reported, and the caller gets empty profiles rather than half-filled
+            ' ones.
+            MessageBox.Show(ex.Message, My.Resources.Resource._Error, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return (New WingDxfData(), New WingDxfData(), 0)
         End Try
 
-        ' Any exception is swallowed, and the caller gets the profiles only as far as they were
-        ' filled.
         Return (rootP, tipP, wingLen)
     End Function
 

@@ -392,9 +392,10 @@ Partial Public Class importProfiles
             ' Trouver la distance maximale entre deux points quelconques dans la liste
             Dim maxDistSq As Double = 0
             ' The span is the largest distance between any two vertices, checked over all pairs.
-            ' Cost grows with the square of the count: 420 vertices means about 88,000 pairs.
+            ' Cost grows with the square of the count: 420 vertices means about 88,000 pairs. The
+            ' closing vertex, 0.01 past the chord, is left out.
             For p1Idx = 0 To scaledPoints.Count - 1
-                For p2Idx = p1Idx + 1 To scaledPoints.Count - 1
+                For p2Idx = p1Idx + 1 To scaledPoints.Count - 2
                     Dim distSq = (scaledPoints(p1Idx).Position.X - scaledPoints(p2Idx).Position.X) ^ 2 +
                              (scaledPoints(p1Idx).Position.Y - scaledPoints(p2Idx).Position.Y) ^ 2
                     If distSq > maxDistSq Then maxDistSq = distSq
@@ -535,7 +536,7 @@ Partial Public Class importProfiles
 
         ' Vitesse d'avance ajustée au côté le plus long du fil
         Dim realDxLength As Double = 1000
-        Double.TryParse(txtFeedRate.Text, realDxLength)
+        If Not Double.TryParse(txtFeedRate.Text, realDxLength) Then realDxLength = 1000
         ' The typed feed is multiplied by the larger ratio and rounded: 1000 × 1.3 gives "1300".
         Dim dxLength = realDxLength * Math.Max(keepX_root, keepX_tip)
         Dim feedText As String = dxLength.ToString("F0", ci)

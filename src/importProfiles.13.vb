@@ -104,6 +104,7 @@ Partial Public Class importProfiles
 
             End If
         End Using
+        If picProfiles.Image IsNot Nothing Then picProfiles.Image.Dispose()
         picProfiles.Image = bmp
     End Sub
 

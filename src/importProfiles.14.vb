@@ -320,13 +320,13 @@ Partial Public Class importProfiles
     Private Sub DeltaWingFromLE_Click(sender As Object, e As EventArgs) Handles DeltaWingFromLE.Click
         Dim flecheDegrees As Double = 0
 
-        ' Dots become commas before parsing with the current culture, so "12.5" reads as 12.5
-        ' where the comma is the decimal separator.
-        If txtBackSweep IsNot Nothing AndAlso Double.TryParse(txtBackSweep.Text.Replace(".", ","), flecheDegrees) Then
+        ' Commas become dots before parsing with the invariant culture, so "12.5" and "12,5" both
+        ' read as 12.5 whatever the system's decimal separator.
+        If txtBackSweep IsNot Nothing AndAlso Double.TryParse(txtBackSweep.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, flecheDegrees) Then
 
             Dim flecheArrondie As Double = 0
             ' A blank or invalid length leaves 0, and the angle then stays 0.
-            Double.TryParse(txtWingLength.Text.Replace(".", ","), flecheArrondie)
+            Double.TryParse(txtWingLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, flecheArrondie)
 
             ' Calcul de l’angle du Leading Edge
             Dim angleLEDegrees As Double = 0

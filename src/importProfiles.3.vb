@@ -11,7 +11,7 @@ Partial Public Class importProfiles
     ''' </summary>
     Private Sub HandleUniversalImport(label As String)
         Dim ofd As New OpenFileDialog()
-        ofd.Filter = "Profils supportés|*.dat;*.dxf;*.stl|Selig DAT|*.dat|AutoCAD DXF|*.dxf|Stereolithography STL|*.stl"
+        ofd.Filter = "Profils supportés|*.dat;*.dxf;*.stl;*.step;*.stp|Selig DAT|*.dat|AutoCAD DXF|*.dxf|Stereolithography STL|*.stl|STEP|*.step;*.stp"
         ofd.Title = $"Import profile for {label}"
 
         Using ofd

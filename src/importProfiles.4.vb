@@ -375,10 +375,11 @@ Partial Public Class importProfiles
             cumDist.Add(totalDist)
         Next
 
+        ' A one-point source has no length to spread targets over, so every target is that point.
         For i = 0 To targetCount - 1
             If i = 0 Then
                 newTarget.Add(source.First())
-            ElseIf i = targetCount - 1 Then
+            ElseIf i = targetCount - 1 OrElse source.Count = 1 Then
                 newTarget.Add(source.Last())
             Else
                 ' Target points are spaced evenly along the path length. Example: source

@@ -217,10 +217,12 @@ Partial Public Class importProfiles
             If useExtrados Then
                 If useIntrados Then
                     If useCutouts Then
-                        ' Any exception here is swallowed, and sync points added before it stay in
-                        ' the lists.
+                        ' A pair with an empty side, such as a cutout the kerf has eaten, adds no
+                        ' sync point, so root and tip lists stay paired. Any other exception here
+                        ' is swallowed, and sync points added before it stay in the lists.
                         Try
                             For i = 0 To Math.Min(rC.Count, tCInt.Count) - 1
+                                If rC(i).Count = 0 OrElse tCInt(i).Count = 0 Then Continue For
                                 Dim rCSup = rC(i)
                                 ' The lowest point of the cutout anchors the intrados; its X is
                                 ' shifted into the normalized root frame.
@@ -243,6 +245,7 @@ Partial Public Class importProfiles
                             Next
 
                             For i = 0 To Math.Min(rCExt.Count, tCExt.Count) - 1
+                                If rCExt(i).Count = 0 OrElse tCExt(i).Count = 0 Then Continue For
                                 Dim rCSup = rCExt(i)
                                 ' The extrados anchors on the highest cutout point instead.
                                 Dim emitterRoot = rCSup.OrderByDescending(Function(p) p.Y).First()
@@ -281,13 +284,14 @@ Partial Public Class importProfiles
             ResampleSynchronized(rootExtrados, tipExtrados, rootSync, tipSync, GcodeSampling)
             ResampleSynchronized(rootIntrados, tipIntrados, rootSyncInt, tipSyncInt, GcodeSampling)
 
-            ' Save current sync points for Display and G-Code
-            syncRootExt = rootSync
-            syncRootInt = rootSyncInt
-            syncTipExt = tipSync
-            syncTipInt = tipSyncInt
-
         End If
+
+        ' Save current sync points for Display and G-Code. With one profile they are empty, so
+        ' markers from an earlier call are not offset again.
+        syncRootExt = rootSync
+        syncRootInt = rootSyncInt
+        syncTipExt = tipSync
+        syncTipInt = tipSyncInt
 
         rootCutouts.Clear()
         tipCutouts.Clear()

@@ -195,10 +195,12 @@ Partial Public Class importProfiles
 
                     ' --- Spine Cut out ---
                     If hasCutouts Then
-                        ' An exception here keeps the spine anchors already added and moves on to
-                        ' the sort and resampling.
+                        ' A pair with an empty side adds no anchor, so root and tip lists stay
+                        ' paired. Any other exception here keeps the spine anchors already added
+                        ' and moves on to the sort and resampling.
                         Try
                             For i As Integer = 0 To Math.Min(rawCutoutsRoot.Count, rawCutoutsTip.Count) - 1
+                                If rawCutoutsRoot(i).Count = 0 OrElse rawCutoutsTip(i).Count = 0 Then Continue For
                                 ' --- ROOT ---
                                 Dim co = rawCutoutsRoot(i)
                                 ' The lowest point of an intrados cutout, and the highest of an
@@ -225,6 +227,7 @@ Partial Public Class importProfiles
                             Next
 
                             For i As Integer = 0 To Math.Min(rawCutoutsRootExt.Count, rawCutoutsTipExt.Count) - 1
+                                If rawCutoutsRootExt(i).Count = 0 OrElse rawCutoutsTipExt(i).Count = 0 Then Continue For
                                 ' --- ROOT ---
                                 Dim co = rawCutoutsRootExt(i)
                                 Dim vRoot As Point3D = co.OrderByDescending(Function(p) p.Y).First()
@@ -263,13 +266,14 @@ Partial Public Class importProfiles
             ' 5.5 Resampling synchronisé (Logique Rub-in / Rub-out)
             ResampleSynchronized(rootExtrados, tipExtrados, syncAnchorsRootExtOriginal, syncAnchorsTipExtOriginal, GcodeSampling)
             ResampleSynchronized(rootIntrados, tipIntrados, syncAnchorsRootIntOriginal, syncAnchorsTipIntOriginal, GcodeSampling)
-
-            ' These fields are assigned only when both profiles are present.
-            syncRootExt = syncAnchorsRootExtOriginal
-            syncRootInt = syncAnchorsRootIntOriginal
-            syncTipExt = syncAnchorsTipExtOriginal
-            syncTipInt = syncAnchorsTipIntOriginal
         End If
+
+        ' These fields are assigned on every call, empty with one profile, so markers from an
+        ' earlier call are not offset again.
+        syncRootExt = syncAnchorsRootExtOriginal
+        syncRootInt = syncAnchorsRootIntOriginal
+        syncTipExt = syncAnchorsTipExtOriginal
+        syncTipInt = syncAnchorsTipIntOriginal
 
         ' --- 6. RÉ-ÉCHANTILLONNAGE DES DÉCOUPES  ---
         rootCutouts.Clear() : tipCutouts.Clear() : rootCutoutsExtrados.Clear() : tipCutoutsExtrados.Clear()

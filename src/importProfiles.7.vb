@@ -130,7 +130,12 @@ Partial Public Class importProfiles
         Dim sSync = New List(Of Point3D)(sourceSync)
         Dim pSync = New List(Of Point3D)(partnerSync)
 
-        If sSync.Count > 0 Then
+        ' Without sync points, the profile ends are the only pair, so each profile is resampled as
+        ' one part.
+        If sSync.Count = 0 AndAlso pSync.Count = 0 Then
+            sSync.Add(source.Last())
+            pSync.Add(partner.Last())
+        ElseIf sSync.Count > 0 Then
             Dim lastS = source.Last()
             Dim lastSSync = sSync.Last()
             ' Se l'ultimo punto sync è diverso dall'ultimo punto del profilo, aggiungilo

@@ -35,16 +35,17 @@ Partial Public Class importProfiles
         Dim backSweep = GetSafeDouble(txtBackSweep.Text)
         Dim dihedral = GetSafeDouble(txtDihedral.Text)
 
-        ' Fallbacks: feed 300 mm/min when not positive, wire at least 10 mm longer than the wing
-        ' so the span stays positive, and stock width no smaller than the larger chord.
+        ' Fallbacks: feed 300 mm/min when not positive, the default span of 500 for a wing length
+        ' that is not positive, wire at least 10 mm longer than the wing so the span stays
+        ' positive, and stock width no smaller than the larger chord.
         If targetFeed <= 0 Then targetFeed = 300
+        If wing <= 0 Then wing = 500
         If wire < wing Then wire = wing + 10
         If stockW <= 0 Then stockW = Math.Max(rootChord, tipChord)
 
         ' Span is the gap on each side between the wing end and the motor plane, and the ratio
         ' scales the root/tip difference out to the motors. Example: wire 1000, wing 600 gives
-        ' span 200 and ratio 0.333. A wing length of 0 gives an infinite ratio, because Double
-        ' division does not throw.
+        ' span 200 and ratio 0.333.
         Dim span = (wire - wing) / 2
         Dim spanToChordRatio = span / wing
 

@@ -42,6 +42,9 @@ Partial Public Class importProfiles
         Dim dihedral As Double = GetSafeDouble(txtDihedral.Text)
 
         If f_base <= 0 Then f_base = 300
+        ' A wing length that is not positive counts as the default span, 500, so xRel below stays
+        ' finite.
+        If W <= 0 Then W = 500
         ' A wire shorter than the wing is replaced by W + 10, so geoMarginX is at least 5 and xRel
         ' never goes negative.
         If L < W Then L = W + 10
@@ -300,6 +303,11 @@ Partial Public Class importProfiles
 
 
                         End If
+                        ' The wire now stands at the lead-in end, so the first cut segment's G93
+                        ' feed is measured from there.
+                        Dim entryDrop As Double = GetSafeDouble(txtEntryLength.Text) * Math.Tan(GetSafeDouble(txtEntryAngle.Text) * Math.PI / 180.0)
+                        vG_Tail_X = vEntG_Tail_X - GetSafeDouble(txtEntryLength.Text) : vG_Tail_Y = vEntG_Tail_Y + If(hasTop, -entryDrop, entryDrop)
+                        vD_Tail_X = vEntD_Tail_X - GetSafeDouble(txtEntryLength.Text) : vD_Tail_Y = vEntD_Tail_Y + If(hasTop, -entryDrop, entryDrop)
                         ' From this point on, displacements follow the heated path
                         If feedRateMode = "G93" Then
                             sb.AppendLine("G93")
@@ -645,9 +653,9 @@ Partial Public Class importProfiles
 
     Private Sub StopSimulation()
         simTimer.Stop()
-        If gcodePathG IsNot Nothing Then
+        If gcodePathG IsNot Nothing AndAlso gcodePathG.Count >= 2 Then
             ' The last point is drawn while the bar sits on the last index. The bar is then left
-            ' at 1.
+            ' at 1. With fewer than two points there is nothing to draw or move.
             TrackBar1.Value = gcodePathG.Count - 1
             Draw3DView()
             TrackBar1.Value = 1
@@ -657,8 +665,9 @@ Partial Public Class importProfiles
     Private Sub btnPlay_Click(sender As Object, e As EventArgs) Handles btnPlay.Click
         ' Vérification du nombre de points chargés en mémoire
         If gcodePathG IsNot Nothing AndAlso gcodePathG.Count >= 2 Then
-            ' Play resumes from the slider position rather than from the start.
-            currentStepIndex = TrackBar1.Value    ' Début de la simulation au point sélectionné par l'utilisateur
+            ' Play resumes from the slider position rather than from the start; from the last point
+            ' it replays the last segment.
+            currentStepIndex = Math.Min(TrackBar1.Value, gcodePathG.Count - 2)    ' Début de la simulation au point sélectionné par l'utilisateur
             PrepareNextSegment()                  ' Préparation du premier segment (calcul du temps et points de passage)
             ' 20 ms is about 50 redraws per second.
             simTimer.Interval = 20                ' Fréquence de rafraîchissement standard pour un mouvement fluide

@@ -161,12 +161,16 @@ Namespace IxMilia.Dxf.Entities
         Public Property Center As DxfPoint
         Public Property MajorAxis As DxfPoint
         Public Property MinorAxisRatio As Double = 1.0
+        Public Property StartParameter As Double = 0.0
+        Public Property EndParameter As Double = 2 * Math.PI
 
         Friend Overrides Sub ReadPair(code As Integer, value As String)
             MyBase.ReadPair(code, value)
             Center = ReadCoordinate(Center, 10, code, value)
             MajorAxis = ReadCoordinate(MajorAxis, 11, code, value)
             If code = 40 Then MinorAxisRatio = Num(value)
+            If code = 41 Then StartParameter = Num(value)
+            If code = 42 Then EndParameter = Num(value)
         End Sub
     End Class
 

@@ -25,6 +25,15 @@ Public Class FileTests
             Assert.Equal(tipExtrados.Count, Points(form, "tipExtrados").Count)
             Assert.Equal(tipExtrados(5).Y, Points(form, "tipExtrados")(5).Y, 6)
             Assert.Equal(preview, PreviewLines())
+
+            ' A blank washout box is saved as an empty value and opens as 0.
+            Dim blank = Path.Combine(Path.GetDirectoryName(file), "blank.whw")
+            form.txtTipWashout.Text = ""
+            AnswerDialogs(Sub() form.SAVE.PerformClick(), blank)
+            form.ClearProfiles.PerformClick()
+            AnswerDialogs(Sub() form.Open.PerformClick(), blank)
+            Assert.Equal("0", form.txtTipWashout.Text)
+            Assert.Equal(root.Count, Points(form, "rootPointsOriginal").Count)
         Finally
             CloseWindow()
         End Try
@@ -79,8 +88,8 @@ Public Class FileTests
         End Try
     End Sub
 
-    ' J16: Tools > Calibrate kerf saves a 50 x 10 mm rectangle; a blank wing length counts as the
-    ' default span, 500.
+    ' J16: Tools > Calibrate kerf saves a 50 x 10 mm rectangle; a blank wing length or feed counts
+    ' as its default.
     <Fact>
     Public Sub CalibrationSavesTheRectangle()
         Dim file = Path.Combine(NewFolder(), "calib.nc")
@@ -96,6 +105,11 @@ Public Class FileTests
             form.txtWingLength.Text = ""
             AnswerDialogs(Sub() form.calibrateKerf.PerformClick(), file & "2")
             Assert.Contains("G1 X10.000 Y10.000 A10.000 Z10.000 F131", IO.File.ReadAllLines(file & "2"))
+
+            ' A blank feed counts as the default feed, 1000.
+            form.txtFeedRate.Text = ""
+            AnswerDialogs(Sub() form.calibrateKerf.PerformClick(), file & "3")
+            Assert.Contains("G1 X10.000 Y10.000 A10.000 Z10.000 F1310", IO.File.ReadAllLines(file & "3"))
         Finally
             CloseWindow()
         End Try
@@ -108,12 +122,14 @@ Public Class FileTests
         Dim dir = NewFolder()
         Dim form = LoadWing()
         Try
-            form.txtBackSweep.Text = "30"
+            form.txtBackSweep.Text = "12.5"
             AnswerDialogs(Sub() form.DeltaWingFromLE.PerformClick(), Path.Combine(dir, "Delta.dat"))
             For Each name In {"Delta_Root.dat", "Delta_Tip.dat", "Delta_Readme.txt", "Delta_Root.dxf", "Delta_Tip.dxf"}
                 Assert.True(File.Exists(Path.Combine(dir, name)), name)
             Next
             Assert.True(DxfReader.ExtractProfiles(Path.Combine(dir, "Delta_Tip.dxf")).MainProfile.Count > 50)
+            ' The leading edge angle is atan(12.5 / 600).
+            Assert.Contains("back sweep angle             : 1.19 °", File.ReadAllLines(Path.Combine(dir, "Delta_Readme.txt")))
         Finally
             CloseWindow()
         End Try

@@ -73,6 +73,23 @@ Public Class ImportTests
         End Try
     End Sub
 
+    ' DXF ellipses keep the direction of their major axis, and an elliptical arc runs only from its
+    ' start to its end parameter.
+    <Fact>
+    Public Sub DxfEllipsesFollowTheirAxisAndParameters()
+        Dim file = Path.Combine(NewFolder(), "ellipses.dxf")
+        Dim vertical = String.Join(vbLf, "  0", "ELLIPSE", "  8", "1", " 10", "60", " 20", "2", " 11", "0", " 21", "4", " 40", "0.5") & vbLf
+        Dim upperHalf = String.Join(vbLf, "  0", "ELLIPSE", "  8", "2", " 10", "130", " 20", "4", " 11", "3", " 21", "0", " 40", "0.5", " 41", "0", " 42", "3.14159265") & vbLf
+        WriteDxf(file, 200, {}, {}, vertical & upperHalf)
+        Dim data = DxfReader.ExtractProfiles(file)
+        Dim hole = data.Cutouts.Single()
+        Assert.InRange(hole.Max(Function(p) p.X) - hole.Min(Function(p) p.X), 3.9, 4.01)
+        Assert.InRange(hole.Max(Function(p) p.Y) - hole.Min(Function(p) p.Y), 7.9, 8.01)
+        Dim arc = data.CutoutsExtrados.Single()
+        Assert.InRange(arc.Min(Function(p) p.Y), 3.99, 4.01)
+        Assert.InRange(arc.Max(Function(p) p.Y), 5.49, 5.51)
+    End Sub
+
     ' J5: a prism wing with a hole, as an ASCII STL.
     <Fact>
     Public Sub StlImportFillsBothSidesAndWingBoxes()
@@ -93,6 +110,27 @@ Public Class ImportTests
         End Try
     End Sub
 
+    ' The STL rules: the end planes come from every vertex of the mesh, and a file that cannot be
+    ' read is reported and loads nothing.
+    <Fact>
+    Public Sub StlImportFindsEndPlanesAndReportsBadFiles()
+        Dim dir = NewFolder()
+        WriteStl(Path.Combine(dir, "walls.stl"), caps:=False)
+        File.WriteAllText(Path.Combine(dir, "bad.stl"), "solid bad" & vbLf & "vertex 1 2 x" & vbLf)
+        Dim form = OpenWindow()
+        Try
+            AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "walls.stl"))
+            Assert.Equal("600.00", form.txtWingLength.Text)
+            Assert.Equal("150.0", form.txtTipChord.Text)
+
+            Dim shown = AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "bad.stl"))
+            Assert.Contains(shown, Function(m) m.StartsWith("Error: "))
+            Assert.Empty(Points(form, "rootPointsOriginal"))
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
     ' J6: a STEP file whose curves lie on two Z planes, its name typed in the dialog.
     <Fact>
     Public Sub StepImportUsesLowestAndHighestPlanes()
@@ -106,6 +144,33 @@ Public Class ImportTests
             Assert.Equal("10.00", form.txtDihedral.Text)
             Assert.Equal("200.0", form.txtRootChord.Text)
             Assert.Single(Cutouts(form, "tipCutoutsOriginal"))
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' The STEP rules: a spline keeps its knots and weights, an edge on a spline or a circle follows
+    ' that curve and not the chord between its vertices, and a circle trimmed by an edge is no
+    ' cutout.
+    <Fact>
+    Public Sub StepEdgesFollowTheirCurves()
+        Dim dir = NewFolder()
+        WriteStepEdges(Path.Combine(dir, "edges.step"))
+        Dim form = OpenWindow()
+        Try
+            AnswerDialogs(Sub() form.btnImportRoot.PerformClick(), Path.Combine(dir, "edges.step"))
+            Assert.Equal("500.00", form.txtWingLength.Text)
+            Assert.Empty(Cutouts(form, "rootCutoutsOriginal"))
+            Assert.Empty(Cutouts(form, "tipCutoutsOriginal"))
+            Dim perimeter = Function(pts As List(Of Point3D)) Enumerable.Range(0, pts.Count).Sum(Function(i) Math.Sqrt((pts((i + 1) Mod pts.Count).X - pts(i).X) ^ 2 + (pts((i + 1) Mod pts.Count).Y - pts(i).Y) ^ 2))
+
+            Dim root = Points(form, "rootPointsOriginal")
+            Assert.InRange(perimeter(root), Math.PI * 100 + 195, Math.PI * 100 + 205)
+            Assert.All(root.Where(Function(p) p.Y > 1), Sub(p) Assert.InRange(Math.Sqrt((p.X - 100) ^ 2 + p.Y ^ 2), 99.5, 100.5))
+
+            Dim tip = Points(form, "tipPointsOriginal")
+            Assert.InRange(perimeter(tip), Math.PI * 75 + 145, Math.PI * 75 + 155)
+            Assert.InRange(tip.Max(Function(p) p.Y), 74.5, 75.5)
         Finally
             CloseWindow()
         End Try

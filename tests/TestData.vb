@@ -64,9 +64,9 @@ Public Module TestData
 
     ''' <summary>
     ''' A closed prism wing 600 long in Z: root chord 200 at Z = 0, tip chord 150 moved by (40, 10) at
-    ''' Z = 600, a tube-shaped hole through it, and end caps.
+    ''' Z = 600, a tube-shaped hole through it, and, unless caps is False, end caps.
     ''' </summary>
-    Public Sub WriteStl(path As String)
+    Public Sub WriteStl(path As String, Optional caps As Boolean = True)
         Dim root = Airfoil(200), tip = Airfoil(150).Select(Function(p) (X:=p.X + 40, Y:=p.Y + 10)).ToList()
         Dim sb As New StringBuilder("solid wing" & vbLf)
         Dim facet = Sub(a As (Double, Double, Double), b As (Double, Double, Double), c As (Double, Double, Double))
@@ -85,7 +85,7 @@ Public Module TestData
                     End Sub
         walls(root, tip)
         walls(Circle(60, 0, 5), Circle(85, 10, 4))
-        For i = 1 To root.Count - 2
+        For i = 1 To If(caps, root.Count - 2, 0)
             facet((root(0).X, root(0).Y, 0), (root(i + 1).X, root(i + 1).Y, 0), (root(i).X, root(i).Y, 0))
             facet((tip(0).X, tip(0).Y, 600), (tip(i).X, tip(i).Y, 600), (tip(i + 1).X, tip(i + 1).Y, 600))
         Next
@@ -93,14 +93,19 @@ Public Module TestData
     End Sub
 
     ''' <summary>
+    ''' Adds a STEP entity line numbered by its place in lines, and returns its "#n" reference.
+    ''' </summary>
+    Private Function StepEntity(lines As List(Of String), text As String) As String
+        lines.Add("#" & lines.Count & "=" & text & ";")
+        Return "#" & (lines.Count - 1)
+    End Function
+
+    ''' <summary>
     ''' The same wing as STEP curves: a closed POLYLINE and a CIRCLE hole at Z = 0 and Z = 500.
     ''' </summary>
     Public Sub WriteStep(path As String)
         Dim lines As New List(Of String) From {"ISO-10303-21;", "DATA;"}
-        Dim entity = Function(text As String)
-                         lines.Add("#" & lines.Count & "=" & text & ";")
-                         Return "#" & (lines.Count - 1)
-                     End Function
+        Dim entity = Function(text As String) StepEntity(lines, text)
         Dim point = Function(x As Double, y As Double, z As Double) entity("CARTESIAN_POINT('',(" & Num(x) & "," & Num(y) & "," & Num(z) & "))")
         For Each side In {(Z:=0.0, Pts:=Airfoil(200), Hole:=(60.0, 0.0, 5.0)), (Z:=500.0, Pts:=Airfoil(150).Select(Function(p) (X:=p.X + 40, Y:=p.Y + 10)).ToList(), Hole:=(85.0, 10.0, 4.0))}
             Dim ids = side.Pts.Select(Function(p) point(p.X, p.Y, side.Z)).ToList()
@@ -108,6 +113,36 @@ Public Module TestData
             Dim axis = entity("AXIS2_PLACEMENT_3D(''," & point(side.Hole.Item1, side.Hole.Item2, side.Z) & "," & entity("DIRECTION('',(0.,0.,1.))") & ")")
             entity("CIRCLE(''," & axis & "," & Num(side.Hole.Item3) & ")")
         Next
+        lines.Add("ENDSEC;")
+        File.WriteAllLines(path, lines)
+    End Sub
+
+    ''' <summary>
+    ''' A half-disk wing as STEP edges, as a solid modeller writes it, each side closed by a LINE edge:
+    ''' at Z = 0 a radius-100 arc from (200, 0) to (0, 0) as a rational B-spline with a double inner
+    ''' knot, at Z = 500 a radius-75 arc from (40, 10) to (190, 10) trimmed from a CIRCLE and run
+    ''' against the circle's sense.
+    ''' </summary>
+    Public Sub WriteStepEdges(path As String)
+        Dim lines As New List(Of String) From {"ISO-10303-21;", "DATA;"}
+        Dim entity = Function(text As String) StepEntity(lines, text)
+        Dim point = Function(x As Double, y As Double, z As Double) entity("CARTESIAN_POINT('',(" & Num(x) & "," & Num(y) & "," & Num(z) & "))")
+        Dim vertex = Function(p As String) entity("VERTEX_POINT(''," & p & ")")
+        Dim edge = Function(v1 As String, v2 As String, curve As String, sense As String) entity("EDGE_CURVE(''," & v1 & "," & v2 & "," & curve & "," & sense & ")")
+        Dim lineFrom = Function(p As String, length As Double) entity("LINE(''," & p & "," & entity("VECTOR(''," & entity("DIRECTION('',(1.,0.,0.))") & "," & Num(length) & ")") & ")")
+
+        Dim a = point(0, 0, 0), b = point(200, 0, 0)
+        Dim poles = String.Join(",", {(200, 0), (200, 100), (100, 100), (0, 100), (0, 0)}.Select(Function(p) point(p.Item1, p.Item2, 0)))
+        Dim w = Num(Math.Sqrt(0.5))
+        Dim spline = entity("(BOUNDED_CURVE()B_SPLINE_CURVE(2,(" & poles & "),.UNSPECIFIED.,.F.,.F.)B_SPLINE_CURVE_WITH_KNOTS((3,2,3),(0.,0.5,1.),.UNSPECIFIED.)" &
+                            "CURVE()GEOMETRIC_REPRESENTATION_ITEM()RATIONAL_B_SPLINE_CURVE((1.," & w & ",1.," & w & ",1.))REPRESENTATION_ITEM(''))")
+        edge(vertex(b), vertex(a), spline, ".T.")
+        edge(vertex(a), vertex(b), lineFrom(a, 200), ".T.")
+
+        Dim ta = point(40, 10, 500), tb = point(190, 10, 500)
+        Dim axis = entity("AXIS2_PLACEMENT_3D(''," & point(115, 10, 500) & "," & entity("DIRECTION('',(0.,0.,1.))") & "," & entity("DIRECTION('',(1.,0.,0.))") & ")")
+        edge(vertex(ta), vertex(tb), entity("CIRCLE(''," & axis & ",75.)"), ".F.")
+        edge(vertex(ta), vertex(tb), lineFrom(ta, 150), ".T.")
         lines.Add("ENDSEC;")
         File.WriteAllLines(path, lines)
     End Sub

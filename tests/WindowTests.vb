@@ -20,7 +20,8 @@ Public Class WindowTests
     End Sub
 
     ' J2: the boxes and the two G-code settings come back from config.ini after a restart; a
-    ' sampling saved with a decimal comma reads back too.
+    ' sampling saved with a decimal comma reads back too, and so does the default under a comma
+    ' culture.
     <Fact>
     Public Sub SettingsComeBackAfterRestart()
         Dim form = OpenWindow()
@@ -41,6 +42,17 @@ Public Class WindowTests
             Assert.Equal("G93", GetPrivate(form, "feedRateMode"))
             Assert.Equal(0.2, GetPrivate(form, "GcodeSampling"))
         Finally
+            CloseWindow()
+        End Try
+
+        ' A first start where the decimal separator is a comma reads the default sampling.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("fr-FR")
+        Try
+            form = OpenWindow()
+            Assert.Equal(0.15, GetPrivate(form, "GcodeSampling"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             CloseWindow()
         End Try
     End Sub

@@ -70,6 +70,12 @@ Public Class WingTests
             shown = AnswerDialogs(Sub() form.btnExportGcode.PerformClick(), Path.Combine(dir, "none.nc"))
             Assert.Contains(shown, Function(m) m.Contains("Please select an export mode"))
             Assert.False(File.Exists(Path.Combine(dir, "none.nc")))
+
+            ' The program built in memory keeps finite numbers with a blank wing length.
+            form.clistGcode.SetItemChecked(2, False)
+            form.txtWingLength.Text = ""
+            AnswerDialogs(Sub() CallPrivate(form, "OLDbtnExportGcode_ClickOLD", Nothing, EventArgs.Empty), Path.Combine(dir, "old.nc"))
+            Assert.DoesNotMatch("NaN|Infinity|∞", File.ReadAllText(Path.Combine(dir, "old.nc")))
         Finally
             CloseWindow()
         End Try
@@ -111,6 +117,47 @@ Public Class WingTests
         End Try
     End Sub
 
+    ' The cutout program pairs root and tip points by index, also when the root cutout has more
+    ' points and its top lies past the tip's last index, and in G93 every move of a closed cutout
+    ' carries a feed.
+    <Fact>
+    Public Sub CutoutProgramPairsPointsAndFeedsEveryMove()
+        Dim form = OpenWindow()
+        Try
+            Dim ring = Function(n As Integer) New List(Of List(Of Point3D)) From {
+                Enumerable.Range(0, n + 1).Select(Function(i) New Point3D(50 + 5 * Math.Cos(Math.PI * (1 + 2 * i / n)), 20 + 5 * Math.Sin(Math.PI * (1 + 2 * i / n)), 0)).ToList()}
+            Dim program = CStr(CallPrivate(form, "GenerateCutoutsGCode", ring(32), ring(16), 50.0, 300.0, 380.0, 0.3))
+            Assert.Contains("(--- START CUTOUT 1 ---)", program)
+
+            SetPrivate(form, "feedRateMode", "G93")
+            program = CStr(CallPrivate(form, "GenerateCutoutsGCode", ring(16), ring(16), 50.0, 300.0, 380.0, 0.3))
+            Assert.All(program.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.StartsWith("X")), Sub(l) Assert.Contains(" F", l))
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
+    ' Resampling keeps its points: a one-point path gives that point, and two profiles without sync
+    ' points are resampled as one part each.
+    <Fact>
+    Public Sub ResamplingKeepsOnePointPathsAndUnsyncedProfiles()
+        Dim form = OpenWindow()
+        Try
+            Dim onePoint = DirectCast(CallPrivate(form, "ResamplePath", New List(Of Point3D) From {New Point3D(3, 4, 0)}, 3), List(Of Point3D))
+            Assert.Equal(3, onePoint.Count)
+            Assert.All(onePoint, Sub(p) Assert.Equal(4.0, p.Y))
+
+            Dim line = Function(length As Double) Enumerable.Range(0, 11).Select(Function(i) New Point3D(length * i / 10, 0, 0)).ToList()
+            Dim source = line(20), partner = line(10)
+            CallPrivate(form, "ResampleSynchronized", source, partner, New List(Of Point3D), New List(Of Point3D), 0.5)
+            Assert.Equal(source.Count, partner.Count)
+            Assert.Equal(20.0, source.Last().X, 6)
+            Assert.Equal(10.0, partner.Last().X, 6)
+        Finally
+            CloseWindow()
+        End Try
+    End Sub
+
     ' J10: Play moves the wire along the preview; the wheel zooms, a drag pans, Find frames.
     <Fact>
     Public Sub SimulationPlaysAndViewPansZoomsAndFrames()
@@ -133,6 +180,11 @@ Public Class WingTests
 
             form.btFind.PerformClick()
             Assert.NotEqual(1.1, CDbl(GetPrivate(form, "zoom3D")), 6)
+
+            ' Play from the slider's last position ends there.
+            form.TrackBar1.Value = form.TrackBar1.Maximum
+            form.btnPlay.PerformClick()
+            CallPrivate(form, "StopSimulation")
         Finally
             CloseWindow()
         End Try

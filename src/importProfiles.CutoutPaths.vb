@@ -5,7 +5,6 @@ Imports netDxf
 Imports netDxf.Entities
 Imports Clipper2Lib
 Imports System.Drawing.Drawing2D
-Imports DxfLib
 Imports netDxf.Blocks
 Imports netDxf.Tables
 Partial Public Class importProfiles

@@ -5,10 +5,6 @@ Imports System.IO
 Imports System.Reflection.Emit
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports clipr2 = Clipper2Lib
-Imports dxfDoc = IxMilia.Dxf
-Imports dxfEnt = IxMilia.Dxf.Entities
-Imports stdGeo = System.Numerics
 
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports dxfLibrary
 Imports IxMilia.Dxf
 Imports IxMilia.Dxf.Entities
 Imports netDxf

@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.IO
-Imports System.Runtime.Intrinsics.Arm
 Imports System.Text
 Imports Clipper2Lib
 Imports IxMilia.Stl

@@ -2,7 +2,6 @@ Imports System.Drawing.Drawing2D
 Imports IxMilia.Dxf
 Imports Microsoft.VisualBasic.ApplicationServices
 Imports WiHoWi.StorageModule
-Imports WiHoWi.Translation
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form

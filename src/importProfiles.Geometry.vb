@@ -24,11 +24,10 @@ Partial Public Class importProfiles
 
         Dim sweep = GetSafeDouble(txtBackSweep.Text)
         Dim dih = GetSafeDouble(txtDihedral.Text)
-        Dim facialSupp = GetSafeDouble(txtStockRLMargin.Text)
-        Dim faceInf = GetSafeDouble(txtBottomMargin.Text)
+        Dim stockRLMargin = GetSafeDouble(txtStockRLMargin.Text)
+        Dim bottomMargin = GetSafeDouble(txtBottomMargin.Text)
         Dim kerfL = GetSafeDouble(txtLeftkerf.Text)
         Dim kerfR = GetSafeDouble(txtRightkerf.Text)
-        Dim step1 = GcodeSampling
 
         ' Work on fresh copies of the original points, so each recompute starts from the imported
         ' geometry and kerf, rotation and offsets never pile up across calls.
@@ -54,11 +53,11 @@ Partial Public Class importProfiles
         End If
 
         Dim washout = GetSafeDouble(txtTipWashout.Text)
-        Dim appWissAngle = -washout + _originalTipAngle
-        Dim angleRot As Double = appWissAngle * (Math.PI / 180.0)
+        Dim rotationDeg = -washout + _originalTipAngle
+        Dim angleRot As Double = rotationDeg * (Math.PI / 180.0)
         ' Angles under 0.001 degrees, or a missing tip, skip the rotation. angleRot is then set to
         ' 0 so the tip transforms below are identity.
-        If Math.Abs(appWissAngle) > 0.001 AndAlso tipPoints.Count > 0 Then
+        If Math.Abs(rotationDeg) > 0.001 AndAlso tipPoints.Count > 0 Then
             For i = 0 To tipPoints.Count - 1
                 Dim x = tipPoints(i).X, y = tipPoints(i).Y
                 ' Rotation by -angleRot; for example 90 degrees maps (1, 0) to (0, -1). Tip sync
@@ -223,43 +222,41 @@ Partial Public Class importProfiles
                         Try
                             For i = 0 To Math.Min(rC.Count, tCInt.Count) - 1
                                 If rC(i).Count = 0 OrElse tCInt(i).Count = 0 Then Continue For
-                                Dim rCSup = rC(i)
+                                Dim rootCut = rC(i)
                                 ' The lowest point of the cutout anchors the intrados; its X is
                                 ' shifted into the normalized root frame.
-                                Dim emitterRoot = rCSup.OrderBy(Function(p) p.Y).First()
-                                SyncAndSort(rootIntrados, rootSyncInt, emitterRoot.X - rOX)
+                                Dim anchorRoot = rootCut.OrderBy(Function(p) p.Y).First()
+                                SyncAndSort(rootIntrados, rootSyncInt, anchorRoot.X - rOX)
 
-                                Dim rCInf = rCSup
-                                Dim tCInf = tCInt(i)
-                                Dim yRMin = rCInf.Min(Function(p) p.X)
-                                Dim yRMax = rCSup.Max(Function(p) p.X)
+                                Dim tipCut = tCInt(i)
+                                Dim xRootMin = rootCut.Min(Function(p) p.X)
+                                Dim xRootMax = rootCut.Max(Function(p) p.X)
                                 ' Relative position of the anchor across the root cutout's X
                                 ' range, mapped onto the tip cutout's range; for example root
                                 ' 10..30 with anchor 15 gives 0.25, and tip 4..12 then gives 6. A
                                 ' zero-width range falls back to the middle.
-                                Dim targetTNorm = If(yRMax > yRMin, (emitterRoot.X - yRMin) / (yRMax - yRMin), 0.5)
-                                Dim yTMin = tCInf.Min(Function(p) p.X)
-                                Dim yTMax = tCInf.Max(Function(p) p.X)
-                                Dim targetDestYTip = yTMin + targetTNorm * (yTMax - yTMin)
-                                SyncAndSort(tipIntrados, tipSyncInt, (targetDestYTip - tOX) * Math.Cos(angleRot) + (emitterRoot.Y - tOY) * Math.Sin(angleRot))
+                                Dim targetTNorm = If(xRootMax > xRootMin, (anchorRoot.X - xRootMin) / (xRootMax - xRootMin), 0.5)
+                                Dim xTipMin = tipCut.Min(Function(p) p.X)
+                                Dim xTipMax = tipCut.Max(Function(p) p.X)
+                                Dim xTipTarget = xTipMin + targetTNorm * (xTipMax - xTipMin)
+                                SyncAndSort(tipIntrados, tipSyncInt, (xTipTarget - tOX) * Math.Cos(angleRot) + (anchorRoot.Y - tOY) * Math.Sin(angleRot))
                             Next
 
                             For i = 0 To Math.Min(rCExt.Count, tCExt.Count) - 1
                                 If rCExt(i).Count = 0 OrElse tCExt(i).Count = 0 Then Continue For
-                                Dim rCSup = rCExt(i)
+                                Dim rootCut = rCExt(i)
                                 ' The extrados anchors on the highest cutout point instead.
-                                Dim emitterRoot = rCSup.OrderByDescending(Function(p) p.Y).First()
-                                SyncAndSort(rootExtrados, rootSync, emitterRoot.X - rOX)
+                                Dim anchorRoot = rootCut.OrderByDescending(Function(p) p.Y).First()
+                                SyncAndSort(rootExtrados, rootSync, anchorRoot.X - rOX)
 
-                                Dim rCInf = rCSup
-                                Dim tCInf = tCExt(i)
-                                Dim yRMin = rCInf.Min(Function(p) p.X)
-                                Dim yRMax = rCSup.Max(Function(p) p.X)
-                                Dim targetTNorm = If(yRMax > yRMin, (emitterRoot.X - yRMin) / (yRMax - yRMin), 0.5)
-                                Dim yTMin = tCInf.Min(Function(p) p.X)
-                                Dim yTMax = tCInf.Max(Function(p) p.X)
-                                Dim targetDestYTip = yTMin + targetTNorm * (yTMax - yTMin)
-                                SyncAndSort(tipExtrados, tipSync, (targetDestYTip - tOX) * Math.Cos(angleRot) + (emitterRoot.Y - tOY) * Math.Sin(angleRot))
+                                Dim tipCut = tCExt(i)
+                                Dim xRootMin = rootCut.Min(Function(p) p.X)
+                                Dim xRootMax = rootCut.Max(Function(p) p.X)
+                                Dim targetTNorm = If(xRootMax > xRootMin, (anchorRoot.X - xRootMin) / (xRootMax - xRootMin), 0.5)
+                                Dim xTipMin = tipCut.Min(Function(p) p.X)
+                                Dim xTipMax = tipCut.Max(Function(p) p.X)
+                                Dim xTipTarget = xTipMin + targetTNorm * (xTipMax - xTipMin)
+                                SyncAndSort(tipExtrados, tipSync, (xTipTarget - tOX) * Math.Cos(angleRot) + (anchorRoot.Y - tOY) * Math.Sin(angleRot))
                             Next
                             'Look for t normalisation for cutout-profile correspondence
                         Catch ex As Exception
@@ -268,16 +265,16 @@ Partial Public Class importProfiles
                 End If
             End If
 
-            Dim EnsureSuitableSegmentIndex = Function(profile As List(Of Point3D), jalon As Point3D) As Integer
-                                                 Return FindClosestIndex(profile, jalon, 0)
-                                             End Function
+            Dim FindIdx = Function(profile As List(Of Point3D), jalon As Point3D) As Integer
+                              Return FindClosestIndex(profile, jalon, 0)
+                          End Function
 
             ' Sorts sync points by their nearest profile vertex, so they follow profile order.
             ' This must run after SyncAndSort has inserted its points.
-            rootSync = rootSync.OrderBy(Function(p) EnsureSuitableSegmentIndex(rootExtrados, p)).ToList()
-            tipSync = tipSync.OrderBy(Function(p) EnsureSuitableSegmentIndex(tipExtrados, p)).ToList()
-            rootSyncInt = rootSyncInt.OrderBy(Function(p) EnsureSuitableSegmentIndex(rootIntrados, p)).ToList()
-            tipSyncInt = tipSyncInt.OrderBy(Function(p) EnsureSuitableSegmentIndex(tipIntrados, p)).ToList()
+            rootSync = rootSync.OrderBy(Function(p) FindIdx(rootExtrados, p)).ToList()
+            tipSync = tipSync.OrderBy(Function(p) FindIdx(tipExtrados, p)).ToList()
+            rootSyncInt = rootSyncInt.OrderBy(Function(p) FindIdx(rootIntrados, p)).ToList()
+            tipSyncInt = tipSyncInt.OrderBy(Function(p) FindIdx(tipIntrados, p)).ToList()
 
 
             ' Resampling G-Code
@@ -300,33 +297,29 @@ Partial Public Class importProfiles
         tipCutoutsExtrados.Clear()
 
         ' Calculer le cutout mixte, a faire séparement côté extrados (Root Sup, Tip Inf) et intrados (Root Inf, Tip Sup)
-        Dim hasPathChanged As Boolean = rC.Count > 0 OrElse rCExt.Count > 0
-        Dim hasTipChanged As Boolean = tCInt.Count > 0 OrElse tCExt.Count > 0
+        Dim hasRootCutouts As Boolean = rC.Count > 0 OrElse rCExt.Count > 0
+        Dim hasTipCutouts As Boolean = tCInt.Count > 0 OrElse tCExt.Count > 0
 
-        Dim rintList As List(Of Point3D)
-        Dim rextList As List(Of Point3D)
+        Dim tipCutout As List(Of Point3D)
+        Dim rootCutout As List(Of Point3D)
 
-        If hasPathChanged AndAlso hasTipChanged Then
+        If hasRootCutouts AndAlso hasTipCutouts Then
             For i = 0 To Math.Min(rC.Count, tCInt.Count) - 1
-                Dim pRoot1 = rC(i)
-                rextList = pRoot1.Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()
-                Dim pTip1 = tCInt(i)
-                rintList = pTip1.Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()
-                rootCutouts.Add(ResampleToFixedCount(rextList, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rextList), GetPerimeter(rintList)) / GcodeSampling)))))
-                tipCutouts.Add(ResampleToFixedCount(rintList, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rextList), GetPerimeter(rintList)) / GcodeSampling)))))
+                rootCutout = rC(i).Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()
+                tipCutout = tCInt(i).Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()
+                rootCutouts.Add(ResampleToFixedCount(rootCutout, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rootCutout), GetPerimeter(tipCutout)) / GcodeSampling)))))
+                tipCutouts.Add(ResampleToFixedCount(tipCutout, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rootCutout), GetPerimeter(tipCutout)) / GcodeSampling)))))
             Next
             For i = 0 To Math.Min(rCExt.Count, tCExt.Count) - 1
-                Dim pRoot1 = rCExt(i)
-                rextList = pRoot1.Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()
-                Dim pTip1 = tCExt(i)
-                rintList = pTip1.Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()
-                rootCutoutsExtrados.Add(ResampleToFixedCount(rextList, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rextList), GetPerimeter(rintList)) / GcodeSampling)))))
-                tipCutoutsExtrados.Add(ResampleToFixedCount(rintList, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rextList), GetPerimeter(rintList)) / GcodeSampling)))))
+                rootCutout = rCExt(i).Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()
+                tipCutout = tCExt(i).Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()
+                rootCutoutsExtrados.Add(ResampleToFixedCount(rootCutout, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rootCutout), GetPerimeter(tipCutout)) / GcodeSampling)))))
+                tipCutoutsExtrados.Add(ResampleToFixedCount(tipCutout, Math.Max(20, CInt(Math.Ceiling(Math.Max(GetPerimeter(rootCutout), GetPerimeter(tipCutout)) / GcodeSampling)))))
             Next
-        ElseIf hasPathChanged Then
+        ElseIf hasRootCutouts Then
             For Each prof In rC : rootCutouts.Add(prof.Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()) : Next
             For Each prof In rCExt : rootCutoutsExtrados.Add(prof.Select(Function(p) New Point3D(p.X - rOX, p.Y - rOY, 0)).ToList()) : Next
-        ElseIf hasTipChanged Then
+        ElseIf hasTipCutouts Then
             For Each prof In tCInt : tipCutouts.Add(prof.Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()) : Next
             For Each prof In tCExt : tipCutoutsExtrados.Add(prof.Select(Function(p) New Point3D((p.X - tOX) * Math.Cos(angleRot) + (p.Y - tOY) * Math.Sin(angleRot), -(p.X - tOX) * Math.Sin(angleRot) + (p.Y - tOY) * Math.Cos(angleRot), 0)).ToList()) : Next
         End If
@@ -334,7 +327,6 @@ Partial Public Class importProfiles
         ' --- COMPENSATION OF MATERIAL STOCK ---
 
         ' Logic of intelligent offset (if no lock)
-        Dim sourceRoot, sourceTip As Double
         Dim sourceDihedral, targetDihedral As Double
         ' Locked stock reuses the shift stored by the last unlocked run, and the tip is raised by
         ' the extra dihedral.
@@ -357,7 +349,7 @@ Partial Public Class importProfiles
             ' If no profile exists (first cut), we start from 0
             Dim groundLevel = Math.Min(If(minOldY_Root = Double.MaxValue, 0.0, minOldY_Root), If(minOldY_Tip = Double.MaxValue, 0.0, minOldY_Tip))
 
-            sourceDihedral = faceInf - groundLevel
+            sourceDihedral = bottomMargin - groundLevel
             targetDihedral = sourceDihedral + dih
 
             ' We memorise for the next cut
@@ -367,20 +359,20 @@ Partial Public Class importProfiles
         ' --- OFFSET APPLICATION USING SOURCES ---
 
         ' 4. Application de l'offset des points SOURCE
-        OffsetPoints(rootExtrados, facialSupp, sourceDihedral)
-        OffsetPoints(rootIntrados, facialSupp, sourceDihedral)
-        OffsetCutoutsList(rootCutouts, facialSupp, sourceDihedral)
-        OffsetCutoutsList(rootCutoutsExtrados, facialSupp, sourceDihedral)
-        OffsetPoints(syncRootExt, facialSupp, sourceDihedral)
-        OffsetPoints(syncRootInt, facialSupp, sourceDihedral)
+        OffsetPoints(rootExtrados, stockRLMargin, sourceDihedral)
+        OffsetPoints(rootIntrados, stockRLMargin, sourceDihedral)
+        OffsetCutoutsList(rootCutouts, stockRLMargin, sourceDihedral)
+        OffsetCutoutsList(rootCutoutsExtrados, stockRLMargin, sourceDihedral)
+        OffsetPoints(syncRootExt, stockRLMargin, sourceDihedral)
+        OffsetPoints(syncRootInt, stockRLMargin, sourceDihedral)
 
         ' 5. Application de l'offset des points DESTINATION ---
-        OffsetPoints(tipExtrados, facialSupp + sweep, targetDihedral)
-        OffsetPoints(tipIntrados, facialSupp + sweep, targetDihedral)
-        OffsetCutoutsList(tipCutouts, facialSupp + sweep, targetDihedral)
-        OffsetCutoutsList(tipCutoutsExtrados, facialSupp + sweep, targetDihedral)
-        OffsetPoints(syncTipExt, facialSupp + sweep, targetDihedral)
-        OffsetPoints(syncTipInt, facialSupp + sweep, targetDihedral)
+        OffsetPoints(tipExtrados, stockRLMargin + sweep, targetDihedral)
+        OffsetPoints(tipIntrados, stockRLMargin + sweep, targetDihedral)
+        OffsetCutoutsList(tipCutouts, stockRLMargin + sweep, targetDihedral)
+        OffsetCutoutsList(tipCutoutsExtrados, stockRLMargin + sweep, targetDihedral)
+        OffsetPoints(syncTipExt, stockRLMargin + sweep, targetDihedral)
+        OffsetPoints(syncTipInt, stockRLMargin + sweep, targetDihedral)
 
         ' Detection of inversion 
         If rootExtrados.Count >= 5 AndAlso tipExtrados.Count >= 5 Then

@@ -95,25 +95,25 @@ Partial Public Class importProfiles
 
     ' Projection isométrique simple et rapide
     Private Sub Draw3DView()
-        Dim ZoneA As Double = 0.0
-        Dim LE As Double = 0.0
+        Dim wingLength As Double = 0.0
+        Dim wireLength As Double = 0.0
 
         If txtWingLength IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(txtWingLength.Text) Then
             ' A decimal comma is turned into a point before parsing with the invariant culture, so
             ' "1,5" reads as 1.5. A failed parse leaves the value at 0.
-            Double.TryParse(txtWingLength.Text.Replace(",", "."), System.Globalization.NumberStyles.Any, CultureInfo.InvariantCulture, ZoneA)
+            Double.TryParse(txtWingLength.Text.Replace(",", "."), System.Globalization.NumberStyles.Any, CultureInfo.InvariantCulture, wingLength)
         End If
         If txtWireLength IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(txtWireLength.Text) Then
-            Double.TryParse(txtWireLength.Text.Replace(",", "."), System.Globalization.NumberStyles.Any, CultureInfo.InvariantCulture, LE)
+            Double.TryParse(txtWireLength.Text.Replace(",", "."), System.Globalization.NumberStyles.Any, CultureInfo.InvariantCulture, wireLength)
         Else
             ' With no wire length, the wire ends sit on the wing root and tip planes.
-            LE = ZoneA
+            wireLength = wingLength
         End If
 
         ' On calcule les positions locales des extrémités du fil
-        Dim sRatio As Double = (LE - ZoneA) / 2.0
-        Dim ZoneB As Double = -sRatio
-        Dim ZoneC As Double = ZoneA + sRatio
+        Dim wireOverhang As Double = (wireLength - wingLength) / 2.0
+        Dim zG As Double = -wireOverhang
+        Dim zD As Double = wingLength + wireOverhang
 
         Dim hasRoot As Boolean = rootExtrados IsNot Nothing AndAlso rootExtrados.Count > 0
         Dim hasRootInt As Boolean = rootIntrados IsNot Nothing AndAlso rootIntrados.Count > 0
@@ -176,12 +176,11 @@ Partial Public Class importProfiles
                 ' ==========================================
                 If hasRoot Then
                     ' Dimensions du bloc
-                    Dim stockW As Double = 0
                     Dim stockH As Double = 0
                     Dim stockM As Double = 0
                     ' The block's vertical extent comes from the stock height box and is measured
                     ' up from its bottom.
-                    Double.TryParse(txtStockHeight.Text.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, stockW)
+                    Double.TryParse(txtStockHeight.Text.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, stockH)
                     Double.TryParse(txtStockRLMargin.Text.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, stockM)
                     Dim stockBtm As Double = 0
                     Double.TryParse(txtBottomMargin.Text.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, stockBtm)
@@ -213,7 +212,7 @@ Partial Public Class importProfiles
                     Dim stockMinX As Double = minX_st - stockM
                     Dim stockMaxX As Double = maxX_st + stockM
                     Dim stockMinY As Double = minY_st
-                    Dim stockMaxY As Double = minY_st + stockW
+                    Dim stockMaxY As Double = minY_st + stockH
 
                     '  points de la projection 2D au sol & 3D (avec hauteur Wing_Length)
                     Dim p2D_1 = Projector(New Point3D(stockMinX, stockMinY, 0), 0)
@@ -223,10 +222,10 @@ Partial Public Class importProfiles
 
                     ' The same rectangle, lifted by the wing length, gives the tip face of the
                     ' block. The four edges below join the two faces.
-                    Dim p3D_1 = Projector(New Point3D(stockMinX, stockMinY, 0), ZoneA)
-                    Dim p3D_2 = Projector(New Point3D(stockMaxX, stockMinY, 0), ZoneA)
-                    Dim p3D_3 = Projector(New Point3D(stockMaxX, stockMaxY, 0), ZoneA)
-                    Dim p3D_4 = Projector(New Point3D(stockMinX, stockMaxY, 0), ZoneA)
+                    Dim p3D_1 = Projector(New Point3D(stockMinX, stockMinY, 0), wingLength)
+                    Dim p3D_2 = Projector(New Point3D(stockMaxX, stockMinY, 0), wingLength)
+                    Dim p3D_3 = Projector(New Point3D(stockMaxX, stockMaxY, 0), wingLength)
+                    Dim p3D_4 = Projector(New Point3D(stockMinX, stockMaxY, 0), wingLength)
 
                     ' Dessin de la boite 2D et 3D
                     g.DrawPolygon(penStock, New PointF() {p2D_1, p2D_2, p2D_3, p2D_4})
@@ -246,11 +245,11 @@ Partial Public Class importProfiles
                         ' Root and tip are paired by index, every tenth point, up to the shorter
                         ' profile.
                         For i As Integer = 0 To Math.Min(rootExtrados.Count, tipExtrados.Count) - 1 Step 10
-                            g.DrawLine(penTension, Projector(rootExtrados(i), 0), Projector(tipExtrados(i), ZoneA))
+                            g.DrawLine(penTension, Projector(rootExtrados(i), 0), Projector(tipExtrados(i), wingLength))
                         Next
 
-                        If tipExtrados.Count > 1 Then g.DrawLines(penTip, tipExtrados.Select(Function(p) Projector(p, ZoneA)).ToArray())
-                        If hasTipInt AndAlso tipIntrados.Count > 1 Then g.DrawLines(penTip, tipIntrados.Select(Function(p) Projector(p, ZoneA)).ToArray())
+                        If tipExtrados.Count > 1 Then g.DrawLines(penTip, tipExtrados.Select(Function(p) Projector(p, wingLength)).ToArray())
+                        If hasTipInt AndAlso tipIntrados.Count > 1 Then g.DrawLines(penTip, tipIntrados.Select(Function(p) Projector(p, wingLength)).ToArray())
                     End If
                 End If
 
@@ -261,14 +260,14 @@ Partial Public Class importProfiles
                     Dim screenPts = pathRoot.Select(Function(p) Projector(p, 0)).ToArray()
                     If screenPts.Length > 1 Then g.DrawLines(penPtG, screenPts)
                     If hasTip Then
-                        Dim tipPts = pathTip.Select(Function(p) Projector(p, ZoneA)).ToArray()
+                        Dim tipPts = pathTip.Select(Function(p) Projector(p, wingLength)).ToArray()
                         If tipPts.Length > 1 Then g.DrawLines(penPtG, tipPts)
                     End If
                 End If
 
                 If hasGcodePaths Then
-                    Dim pathGPts = gcodePathG.Select(Function(p) Projector(p, ZoneB)).ToArray()
-                    Dim pathDPts = gcodePathD.Select(Function(p) Projector(p, ZoneC)).ToArray()
+                    Dim pathGPts = gcodePathG.Select(Function(p) Projector(p, zG)).ToArray()
+                    Dim pathDPts = gcodePathD.Select(Function(p) Projector(p, zD)).ToArray()
                     If pathGPts.Length > 1 Then g.DrawLines(penG, pathGPts)
                     If pathDPts.Length > 1 Then g.DrawLines(penG, pathDPts)
                 End If
@@ -285,8 +284,8 @@ Partial Public Class importProfiles
                     Dim idxG = Math.Min(slicerIndex, gcodePathG.Count - 1)
                     Dim idxD = Math.Min(slicerIndex, gcodePathD.Count - 1)
                     If idxG >= 0 AndAlso idxD >= 0 Then
-                        cRoot = Projector(gcodePathG(idxG), ZoneB)
-                        cTip = Projector(gcodePathD(idxD), ZoneC)
+                        cRoot = Projector(gcodePathG(idxG), zG)
+                        cTip = Projector(gcodePathD(idxD), zD)
                         showCur = True
                     End If
                 ElseIf hasPath Then
@@ -294,7 +293,7 @@ Partial Public Class importProfiles
                     Dim idxT = Math.Min(slicerIndex, pathTip.Count - 1)
                     If hasTip AndAlso idxR >= 0 AndAlso idxT >= 0 Then
                         cRoot = Projector(pathRoot(idxR), 0)
-                        cTip = Projector(pathTip(idxT), ZoneA)
+                        cTip = Projector(pathTip(idxT), wingLength)
                         showCur = True
                     End If
                 End If

@@ -497,23 +497,23 @@ Partial Public Class importProfiles
 
     Public Sub CalibrateKerfs()
         ' Rectangle de calibration 50 x 10 mm
-        Dim Chord = 10.0 ' Hauteur du rectangle (mm)
-        Dim SecondChord = 50.0 ' Longueur du rectangle (mm)
+        Dim rectHeight = 10.0 ' Hauteur du rectangle (mm)
+        Dim rectLength = 50.0 ' Longueur du rectangle (mm)
 
         ' Configuration fixe
         Dim ci As CultureInfo = CultureInfo.InvariantCulture
 
         ' 1. Récupération des dimensions
-        Dim currWing As Double = 800
+        Dim currWire As Double = 800
         Dim currSpan As Double = 500
 
         ' These fields are parsed with the current culture, unlike the profile files.
-        If Not Double.TryParse(txtWireLength.Text, currWing) Then currWing = 800
+        If Not Double.TryParse(txtWireLength.Text, currWire) Then currWire = 800
         If Not Double.TryParse(txtWingLength.Text, currSpan) Then currSpan = 500
 
         ' Wire overhang on each side. Example: wire 800 and span 500 give 150, keepX_root 1.3 and
         ' keepX_tip 0.3.
-        Dim netXOverhang As Double = (currWing - currSpan) / 2
+        Dim netXOverhang As Double = (currWire - currSpan) / 2
         Dim keepX_root As Double = (netXOverhang + currSpan) / currSpan
         Dim keepX_tip As Double = netXOverhang / currSpan
 
@@ -534,11 +534,11 @@ Partial Public Class importProfiles
         Dim leftKerf = leftKerfValue / 2
 
         ' Vitesse d'avance ajustée au côté le plus long du fil
-        Dim realDxLength As Double = 1000
-        If Not Double.TryParse(txtFeedRate.Text, realDxLength) Then realDxLength = 1000
+        Dim typedFeed As Double = 1000
+        If Not Double.TryParse(txtFeedRate.Text, typedFeed) Then typedFeed = 1000
         ' The typed feed is multiplied by the larger ratio and rounded: 1000 × 1.3 gives "1300".
-        Dim dxLength = realDxLength * Math.Max(keepX_root, keepX_tip)
-        Dim feedText As String = dxLength.ToString("F0", ci)
+        Dim feed = typedFeed * Math.Max(keepX_root, keepX_tip)
+        Dim feedText As String = feed.ToString("F0", ci)
 
         Dim tempRef = txtTemperature.Text.Trim()
 
@@ -558,7 +558,7 @@ Partial Public Class importProfiles
             tipRatio = 1.0 ' Sécurité par défaut
         End Try
 
-        Dim dxTip As Double = SecondChord * tipRatio
+        Dim dxTip As Double = rectLength * tipRatio
 
         ' --- COORDONNÉES DU RECTANGLE ---
         ' Côté X/Y : kerf droit, côté A/Z : kerf gauche
@@ -566,16 +566,16 @@ Partial Public Class importProfiles
         ' X/Y use the right kerf and A/Z the left. The top, the bottom and the far side grow by
         ' half the kerf; the start side does not.
         Dim dyBot As Double = marginY - rightKerf
-        Dim dyTop As Double = marginY + Chord + rightKerf
+        Dim dyTop As Double = marginY + rectHeight + rightKerf
         Dim dzBot As Double = marginY - leftKerf
-        Dim dzTop As Double = marginY + Chord + leftKerf
+        Dim dzTop As Double = marginY + rectHeight + leftKerf
 
         ' --- CONSTRUCTION DES COORDONNÉES POUR LE FICHIER G-CODE ---
         ' Structure Item1=X_target , Item2=Y_target , Item3=A_target , Item4=Z_target
         Dim rectCoords = New (Double, Double, Double, Double)() {
             (startX, dyTop, startX, dzTop),
-            (startX + SecondChord + rightKerf, dyTop, startX + dxTip + leftKerf, dzTop),
-            (startX + SecondChord + rightKerf, dyBot, startX + dxTip + leftKerf, dzBot),
+            (startX + rectLength + rightKerf, dyTop, startX + dxTip + leftKerf, dzTop),
+            (startX + rectLength + rightKerf, dyBot, startX + dxTip + leftKerf, dzBot),
             (startX, dyBot, startX, dzBot)
         }
 
@@ -594,7 +594,7 @@ Partial Public Class importProfiles
         ' The raw field text is written here, not the parsed values.
         sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Wire Length: {0} mm) (Wing Length: {1} mm)", txtWireLength.Text, txtWingLength.Text))
         ' These header labels report the rectangle sides, 50 mm and the tip side, not wing chords.
-        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Root Chord: {0:F2} mm) (Tip Chord: {1:F2} mm)", SecondChord, dxTip))
+        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Root Chord: {0:F2} mm) (Tip Chord: {1:F2} mm)", rectLength, dxTip))
         sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Backsweep: {0} mm) (Dihedral: {1} deg)", 0, 0))
         sb.AppendLine("(---------------------------)")
 

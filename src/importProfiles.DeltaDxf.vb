@@ -19,14 +19,14 @@ Partial Public Class importProfiles
 
         ' Val reads a dot-decimal number and returns 0 for non-numeric text, so a blank margin
         ' means no X shift.
-        Dim bordFuite As Double = Val(txtStockRLMargin.Text)
+        Dim stockRLMargin As Double = Val(txtStockRLMargin.Text)
 
         ' Root sections end up at Z = 0 and tip sections at Z = wingSpan; the projection takes
         ' that span as the gap between them.
-        Dim extradosRootRot = AppliquerRotation(rootExtrados.Select(Function(p) New Point3D(p.X + bordFuite, p.Y, p.Z)).ToList(), fleche, 0)
-        Dim intradosRootRot = AppliquerRotation(rootIntrados.Select(Function(p) New Point3D(p.X + bordFuite, p.Y, p.Z)).ToList(), fleche, 0)
-        Dim extradosTipRot = AppliquerRotation(tipExtrados.Select(Function(p) New Point3D(p.X + bordFuite, p.Y, p.Z)).ToList(), fleche, wingSpan)
-        Dim intradosTipRot = AppliquerRotation(tipIntrados.Select(Function(p) New Point3D(p.X + bordFuite, p.Y, p.Z)).ToList(), fleche, wingSpan)
+        Dim extradosRootRot = AppliquerRotation(rootExtrados.Select(Function(p) New Point3D(p.X + stockRLMargin, p.Y, p.Z)).ToList(), fleche, 0)
+        Dim intradosRootRot = AppliquerRotation(rootIntrados.Select(Function(p) New Point3D(p.X + stockRLMargin, p.Y, p.Z)).ToList(), fleche, 0)
+        Dim extradosTipRot = AppliquerRotation(tipExtrados.Select(Function(p) New Point3D(p.X + stockRLMargin, p.Y, p.Z)).ToList(), fleche, wingSpan)
+        Dim intradosTipRot = AppliquerRotation(tipIntrados.Select(Function(p) New Point3D(p.X + stockRLMargin, p.Y, p.Z)).ToList(), fleche, wingSpan)
         VerifierOrdreProfils(extradosRootRot, intradosRootRot, extradosTipRot, intradosTipRot)
 
         Dim angleRad As Double = fleche * Math.PI / 180.0
@@ -36,8 +36,8 @@ Partial Public Class importProfiles
 
         ' Item1 holds points on Z = 0 for the root drawing, Item2 points on Z = zMin for the tip
         ' drawing.
-        Dim rootExtProj = ProjeterProfilsConique(extradosRootRot, extradosTipRot, zMin)
-        Dim rootIntProj = ProjeterProfilsConique(intradosRootRot, intradosTipRot, zMin)
+        Dim extradosProj = ProjeterProfilsConique(extradosRootRot, extradosTipRot, zMin)
+        Dim intradosProj = ProjeterProfilsConique(intradosRootRot, intradosTipRot, zMin)
 
         Using saveFileDialog As New SaveFileDialog()
             saveFileDialog.Filter = "Fichiers DXF (*.dxf)|*.dxf"
@@ -52,26 +52,26 @@ Partial Public Class importProfiles
                 dxfdocRoot.Layers.Add(defaultLayer)
                 dxfdocTip.Layers.Add(defaultLayer)
 
-                Dim extradosComplet As List(Of Point3D)
+                Dim contourRoot As List(Of Point3D)
                 ' Upper surface runs forward in X and lower surface back, so together they form
                 ' one loop. The extra Y = 0 point each projection adds past the largest X sits at
                 ' the joint.
-                Dim extradosSorted = rootExtProj.Item1.OrderBy(Function(p) p.X).ToList()
-                Dim intradosSorted = rootIntProj.Item1.OrderByDescending(Function(p) p.X).ToList()
-                extradosComplet = extradosSorted.Concat(intradosSorted).ToList()
+                Dim extradosSorted = extradosProj.Item1.OrderBy(Function(p) p.X).ToList()
+                Dim intradosSorted = intradosProj.Item1.OrderByDescending(Function(p) p.X).ToList()
+                contourRoot = extradosSorted.Concat(intradosSorted).ToList()
 
                 ' Only X and Y reach the drawing.
-                Dim polylineRoot = CreerPolyline2D(extradosComplet.Select(Function(p) New Vector3(p.X, p.Y, p.Z)).ToList(), True, defaultLayer)
+                Dim polylineRoot = CreerPolyline2D(contourRoot.Select(Function(p) New Vector3(p.X, p.Y, p.Z)).ToList(), True, defaultLayer)
                 dxfdocRoot.Entities.Add(polylineRoot)
 
 
-                Dim extradosCompletRoot As List(Of Point3D)
-                Dim extradosSortedRoot = rootExtProj.Item2.OrderBy(Function(p) p.X).ToList()
-                Dim intradosSortedRoot = rootIntProj.Item2.OrderByDescending(Function(p) p.X).ToList()
-                extradosCompletRoot = extradosSortedRoot.Concat(intradosSortedRoot).ToList()
+                Dim contourTip As List(Of Point3D)
+                Dim extradosSortedTip = extradosProj.Item2.OrderBy(Function(p) p.X).ToList()
+                Dim intradosSortedTip = intradosProj.Item2.OrderByDescending(Function(p) p.X).ToList()
+                contourTip = extradosSortedTip.Concat(intradosSortedTip).ToList()
 
 
-                Dim polylineTip = CreerPolyline2D(extradosCompletRoot.Select(Function(p) New Vector3(p.X, p.Y, p.Z)).ToList(), True, defaultLayer)
+                Dim polylineTip = CreerPolyline2D(contourTip.Select(Function(p) New Vector3(p.X, p.Y, p.Z)).ToList(), True, defaultLayer)
 
                 dxfdocTip.Entities.Add(polylineTip)
 
@@ -121,8 +121,8 @@ Partial Public Class importProfiles
     ''' </summary>
     Public Function ProjeterProfilsConique(rootList As List(Of Point3D), tipList As List(Of Point3D), zMin As Double) As (List(Of Point3D), List(Of Point3D))
 
-        Dim resultatExtrudes As New List(Of Point3D)
-        Dim resultatIntrades As New List(Of Point3D)
+        Dim resultatZ0 As New List(Of Point3D)
+        Dim resultatZMin As New List(Of Point3D)
 
         ' Each profile is shifted so its first point has Y = 0. Only the local copies change.
         Dim rootY As Double = rootList(0).Y
@@ -145,56 +145,55 @@ Partial Public Class importProfiles
         Dim bout_fuite_Root As Point3D = rootNormalises.Last()
 
 
-        Dim indexBoundaryLayer As Integer = 0
-        Dim boundaryLayerInserted As Boolean = False
+        Dim indexRoot As Integer = 0
+        Dim bfInserted As Boolean = False
 
         ' Count is re-read on every pass because one point may be inserted below.
-        While indexBoundaryLayer < rootNormalises.Count
-            Dim pointRoot As Point3D = rootNormalises(indexBoundaryLayer)
-            Dim pointBoundaryLayer As Point3D
+        While indexRoot < rootNormalises.Count
+            Dim pointRoot As Point3D = rootNormalises(indexRoot)
+            Dim pointTip As Point3D
             ' Before the first root point past the tip trailing edge X, a point interpolated at
             ' exactly that X is inserted. Then a vertex lies where pairing switches to the
             ' trailing-edge line. This happens at most once, and never at index 0 or when the
             ' previous point is already within 0.0001 of that X.
-            If Not boundaryLayerInserted AndAlso pointRoot.X > bout_fuite_Tip.X Then
+            If Not bfInserted AndAlso pointRoot.X > bout_fuite_Tip.X Then
 
-                If indexBoundaryLayer > 0 Then
-                    Dim prev As Point3D = rootNormalises(indexBoundaryLayer - 1)
+                If indexRoot > 0 Then
+                    Dim prev As Point3D = rootNormalises(indexRoot - 1)
                     Dim curr As Point3D = pointRoot
                     If Math.Abs(prev.X - bout_fuite_Tip.X) > 0.0001 Then
                         Dim factor As Double = (bout_fuite_Tip.X - prev.X) / (curr.X - prev.X)
                         Dim yi As Double = prev.Y + factor * (curr.Y - prev.Y)
                         Dim zi As Double = prev.Z + factor * (curr.Z - prev.Z)
                         Dim intersection As New Point3D(bout_fuite_Tip.X, yi, zi)
-                        rootNormalises.Insert(indexBoundaryLayer, intersection)
-                        pointRoot = rootNormalises(indexBoundaryLayer)
+                        rootNormalises.Insert(indexRoot, intersection)
+                        pointRoot = rootNormalises(indexRoot)
                     End If
                 End If
-                boundaryLayerInserted = True
+                bfInserted = True
             End If
-            Dim deltaX = Math.Abs(pointRoot.X - bout_fuite_Tip.X)
             If pointRoot.X <= bout_fuite_Tip.X Then
-                pointBoundaryLayer = TrouverPointParX(tipNormalises, pointRoot.X)
+                pointTip = TrouverPointParX(tipNormalises, pointRoot.X)
             Else
-                pointBoundaryLayer = ObtenirPointVirtuelSurBF(bout_fuite_Tip, bout_fuite_Root, pointRoot.X)
+                pointTip = ObtenirPointVirtuelSurBF(bout_fuite_Tip, bout_fuite_Root, pointRoot.X)
             End If
-            Dim pointProjeteSurZMin = IntersecterDroitePlansZ(pointRoot, pointBoundaryLayer, zMin)
+            Dim pointProjeteSurZMin = IntersecterDroitePlansZ(pointRoot, pointTip, zMin)
             ' Y is limited to ±50 on both planes.
-            Dim extradosClamped As Point3D = ClampPointYDirect(pointProjeteSurZMin.Item1)
-            Dim intradosClamped As Point3D = ClampPointYDirect(pointProjeteSurZMin.Item2)
-            resultatExtrudes.Add(extradosClamped)
-            resultatIntrades.Add(intradosClamped)
-            indexBoundaryLayer += 1
+            Dim pointZ0Clamped As Point3D = ClampPointYDirect(pointProjeteSurZMin.Item1)
+            Dim pointZMinClamped As Point3D = ClampPointYDirect(pointProjeteSurZMin.Item2)
+            resultatZ0.Add(pointZ0Clamped)
+            resultatZMin.Add(pointZMinClamped)
+            indexRoot += 1
         End While
 
         ' The closing point lies 0.1 past the largest X of either list, at Y = 0.
-        Dim xMaxPossible As Double = Math.Max(resultatExtrudes.Max(Function(p) p.X), resultatIntrades.Max(Function(p) p.X))
-        Dim pointExtradosUltime = New Point3D(xMaxPossible + 0.1, 0, 0)
-        Dim pointIntradosUltime = New Point3D(xMaxPossible + 0.1, 0, zMin)
-        resultatExtrudes.Add(pointExtradosUltime)
-        resultatIntrades.Add(pointIntradosUltime)
+        Dim xMaxPossible As Double = Math.Max(resultatZ0.Max(Function(p) p.X), resultatZMin.Max(Function(p) p.X))
+        Dim pointZ0Ultime = New Point3D(xMaxPossible + 0.1, 0, 0)
+        Dim pointZMinUltime = New Point3D(xMaxPossible + 0.1, 0, zMin)
+        resultatZ0.Add(pointZ0Ultime)
+        resultatZMin.Add(pointZMinUltime)
 
-        Return (resultatExtrudes, resultatIntrades)
+        Return (resultatZ0, resultatZMin)
 
     End Function
 

@@ -129,9 +129,9 @@ Partial Public Class importProfiles
     ' ==========================================
     Private Sub picProfiles_MouseDown(sender As Object, e As MouseEventArgs) Handles picProfiles.MouseDown
         ' Convert the click coordinates on the screen into the original drawing coordinates
-        Dim boatX = (e.X - lastOffX) / lastSc + lastMinX
-        Dim boatY = (picProfiles.Height - e.Y - lastOffY) / lastSc + lastMinY
-        Dim clickPt As New Point3D(boatX, boatY, 0)
+        Dim clickX = (e.X - lastOffX) / lastSc + lastMinX
+        Dim clickY = (picProfiles.Height - e.Y - lastOffY) / lastSc + lastMinY
+        Dim clickPt As New Point3D(clickX, clickY, 0)
 
         ' Group all real cutouts and check if we clicked inside one of them
         Dim allReal = New List(Of List(Of List(Of Point3D))) From {rootCutouts, tipCutouts, rootCutoutsExtrados, tipCutoutsExtrados}
@@ -386,8 +386,7 @@ Partial Public Class importProfiles
         Dim currentTipAngle As Double = GetSafeDouble(txtTipWashout.Text)
         ' Example: a tip washout of 5 with _originalTipAngle 2 gives an angleDifference of 3
         ' degrees.
-        Dim previousRootPhysicalAngle = currentTipAngle - _originalTipAngle
-        Dim angleDifference As Double = previousRootPhysicalAngle
+        Dim angleDifference As Double = currentTipAngle - _originalTipAngle
         _originalRootAngle = angleDifference
 
         ' Update the root's origin angle to the current tip's physical angle so it forms a natural inheritance chain

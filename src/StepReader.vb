@@ -488,7 +488,7 @@ Public Class StepReader
 
             ' interpolation linéaire 
             For j As Integer = 0 To currentSidePts - 1
-                Dim t As Double = CDbl(j) / CDbl(currentSidePts)
+                Dim t As Double = j / currentSidePts
                 Dim px = pStart.X + t * (pEnd.X - pStart.X)
                 Dim py = pStart.Y + t * (pEnd.Y - pStart.Y)
 
@@ -692,7 +692,7 @@ Public Class StepReader
             ElseIf i >= numKnots - 1 - p Then
                 knots(i) = 1.0
             Else
-                knots(i) = (i - p) / CDbl(n - p)
+                knots(i) = (i - p) / (n - p)
             End If
         Next
 
@@ -702,7 +702,7 @@ Public Class StepReader
             ' u = 1 is pulled back to 0.999999 to keep the span search inside the last non-empty
             ' span. The last sample is therefore very close to, but not exactly at, the final
             ' control point.
-            Dim u As Double = CDbl(i) / subdivisions
+            Dim u As Double = i / subdivisions
 
             ' Pincement de sécurité pour l'intervalle de noeud
             If u >= 1.0 Then u = 0.999999

@@ -53,7 +53,7 @@ Partial Public Class importProfiles
                 ' 1. Suivi de surface jusqu'au contact (Interpolation proportionnelle)
                 For s As Integer = 0 To numSteps - 1
                     ' t never reaches 1; the contact point itself is added right after the loop.
-                    Dim tSample As Double = CDbl(s) / CDbl(numSteps)
+                    Dim tSample As Double = s / numSteps
 
                     ' Point interpolé exact le long du segment sans dépasser la géométrie
                     Dim pR_step As Point3D = GetPointOnPathAt(skinR, currentSurfaceIdxR, targetIdx, tSample, distR_seg)
@@ -136,7 +136,7 @@ Partial Public Class importProfiles
 
         ' 3. Interpolation sur la queue de section
         For s As Integer = 0 To numStepsEnd - 1
-            Dim tFin As Double = CDbl(s) / CDbl(numStepsEnd)
+            Dim tFin As Double = s / numStepsEnd
             Dim pREnd As Point3D = GetPointOnPathAt(skinR, currentSurfaceIdxR, lastIdxR, tFin, distFinalR)
             Dim pTEnd As Point3D = GetPointOnPathAt(skinT, currentSurfaceIdxT, lastIdxT, tFin, distFinalT)
 
@@ -532,7 +532,7 @@ Partial Public Class importProfiles
                 ' s starts at 1 because the start point is already the current position; s =
                 ' numSteps lands exactly on the next point.
                 For s As Integer = 1 To numSteps
-                    Dim t As Double = s / CDbl(numSteps)
+                    Dim t As Double = s / numSteps
 
                     ' Interpolation des 4 axes (les coordonnées interpolées suivent le profil 3D)
                     Dim xR_int = pR.X + (pR_Next.X - pR.X) * t
@@ -706,7 +706,7 @@ Partial Public Class importProfiles
             lwVertexes.Add(New netDxf.Entities.Polyline2DVertex(fauxMilieuX, fauxMilieuY))
 
             ' 3. On crée une Polyline fermée qui referme la section
-            Dim doc As New netDxf.DxfDocument(CType(13, netDxf.Header.DxfVersion))
+            Dim doc As New netDxf.DxfDocument(netDxf.Header.DxfVersion.AutoCad2000)
             Dim poly As New netDxf.Entities.Polyline2D(lwVertexes)
             poly.IsClosed = True
             doc.Entities.Add(poly)

@@ -439,14 +439,14 @@ Partial Public Class importProfiles
 
         Dim sb As New System.Text.StringBuilder()
         ' Clearance 5 above the stock, used for both Y and Z on every rapid.
-        Dim overlapY As Double = stockHeight + 5.0
+        Dim clearanceY As Double = stockHeight + 5.0
 
         sb.AppendLine("(--- SECTION: CUTOUTS INDEPENDANTS ---)")
         sb.AppendLine("G90 G21")
         ' On reste en G94 (Feedrate constant) pour la descente/remontée
         sb.AppendLine("G94 (Start in Constant Feedrate Mode for approach)")
         sb.AppendLine("M5 (Heater OFF for safe travel)")
-        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 Y{0:F3} Z{1:F3}", overlapY, overlapY))
+        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 Y{0:F3} Z{1:F3}", clearanceY, clearanceY))
 
         ' --- BOUCLE PRINCIPALE SUR LES CUTOUTS ---
         For i As Integer = 0 To cutoutsRoot.Count - 1
@@ -461,10 +461,10 @@ Partial Public Class importProfiles
 
             ' Holds the highest root Y found so far; the strict > keeps the first of equal maxima.
             ' Only indexes the tip also has are searched, since the tip entry point shares it.
-            Dim minDeltaY As Double = curRoot(0).Y
+            Dim maxY As Double = curRoot(0).Y
             For k As Integer = 1 To Math.Min(curRoot.Count, curTip.Count) - 1
-                If curRoot(k).Y > minDeltaY Then
-                    minDeltaY = curRoot(k).Y
+                If curRoot(k).Y > maxY Then
+                    maxY = curRoot(k).Y
                     entryIdx = k
                 End If
             Next
@@ -479,7 +479,7 @@ Partial Public Class importProfiles
             sb.AppendLine(String.Format("(--- START CUTOUT {0} ---)", i + 1))
             sb.AppendLine("G94 (Ensure G94 for rapid/approach)")
             ' L'entrée est forcée à PROJECTION RATIO pour garantir la déportation en X/Y/A/Z
-            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 X{0:F3} Y{1:F3} A{2:F3} Z{1:F3}", enterX, overlapY, enterA))
+            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 X{0:F3} Y{1:F3} A{2:F3} Z{1:F3}", enterX, clearanceY, enterA))
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "M3 S{0:F0} (Heater ON)", tempValue))
             sb.AppendLine("G4 P2 (Dwell for heat stabilization)")
 
@@ -578,7 +578,7 @@ Partial Public Class importProfiles
             ' 5. Retour à G94 et Remontée rapide
             sb.AppendLine("G94 (Switch back to G94 for safety lift)")
             sb.AppendLine("M5 (Heater OFF)")
-            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 Y{0:F3} Z{0:F3} (Quick Lift)", overlapY))
+            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G0 Y{0:F3} Z{0:F3} (Quick Lift)", clearanceY))
 
         Next
 

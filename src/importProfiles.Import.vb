@@ -3,8 +3,6 @@ Imports System.Globalization
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-    ' VARIABLE POUR LA PERSISTANCE DES ÉVOLUTIONS
-
     ''' <summary>
     ''' label is "Root" or "Tip" and decides which chord and washout boxes a DAT import reads. STL
     ''' and STEP files fill both sides at once, whatever the label.

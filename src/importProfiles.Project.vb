@@ -11,22 +11,18 @@ Imports System.Globalization
 Partial Public Class importProfiles
     Inherits System.Windows.Forms.Form
 
-
-    ' Variables globales pour la simulation
-
-
     Private Sub RenderInterpolatedWire(posG As Point3D, posD As Point3D)
-        Dim l = GetDouble(txtWingLength.Text)
-        Dim len = GetDouble(txtWireLength.Text)
+        Dim wingLength = GetDouble(txtWingLength.Text)
+        Dim wireLength = GetDouble(txtWireLength.Text)
 
         ' L'excédent est la différence entre le fil et l'aile
         ' On répartit l'excédent de facon égale sur chaque borne de filament
         ' L'excédent se fait vers l'extérieur.
-        Dim dr = (len - l) / 2
+        Dim dr = (wireLength - wingLength) / 2
         ' Each wire end sits dr beyond its wing face. With wing 800 and wire 1000, the ends are at
         ' z = -100 and z = 900.
         Dim zG As Double = -dr
-        Dim zD As Double = l + dr
+        Dim zD As Double = wingLength + dr
         ' 2. PRÉPARATION DU DESSIN (Bitmap temporaire)
         Dim img As New Bitmap(picVisu3d.Width, picVisu3d.Height)
         Using g As Graphics = Graphics.FromImage(img)
@@ -45,13 +41,13 @@ Partial Public Class importProfiles
                           End Function
 
             ' 3. DESSINER LES ÉLÉMENTS STATIQUES (Ailes, guides...)
-            DrawStaticBackground(g, Project, l, zG, zD)
+            DrawStaticBackground(g, Project, wingLength, zG, zD)
 
             ' 4. CALCUL DE L'INTERPOLATION (Opposé linéaire)
-            Dim ratio As Double = dr / len
+            Dim ratio As Double = dr / wireLength
             ' ratio is the share of the wire outside each wing face. Example: wire 1000 and wing
             ' 800 give dr 100 and ratio 0.1. Moving that share in from each end lands where the
-            ' wire crosses the root plane (z = 0) and the tip plane (z = l).
+            ' wire crosses the root plane (z = 0) and the tip plane (z = wingLength).
             Dim xG_opp As Double = posG.X + (posD.X - posG.X) * ratio
             Dim yG_opp As Double = posG.Y + (posD.Y - posG.Y) * ratio
             Dim xD_opp As Double = posD.X + (posG.X - posD.X) * ratio
@@ -62,7 +58,7 @@ Partial Public Class importProfiles
             If currentStepIndex > 1 Then
                 ' DrawRealPaths reads indices 0 to currentStepIndex inclusive. currentStepIndex
                 ' must stay below the count of both gcodePathG and gcodePathD.
-                DrawRealPaths(g, Project, ratio, l, zG, zD)
+                DrawRealPaths(g, Project, ratio, wingLength, zG, zD)
             End If
 
             ' 6. DESSINER LE FIL DE COUPE (Opposé)
@@ -73,7 +69,7 @@ Partial Public Class importProfiles
                     Dim ptDF As PointF = Project(posD, zD)
 
                     Dim ptGOpp As PointF = Project(New Point3D(xG_opp, yG_opp, 0), 0)
-                    Dim ptDOOpp As PointF = Project(New Point3D(xD_opp, yD_opp, 0), l)
+                    Dim ptDOpp As PointF = Project(New Point3D(xD_opp, yD_opp, 0), wingLength)
 
                     ' Ligne de coupe perpendiculaire
                     g.DrawLine(fOpp, ptGF, ptDF)
@@ -84,7 +80,7 @@ Partial Public Class importProfiles
 
                     ' Points de contact sur l'aile opposée (Interpolés)
                     g.FillEllipse(Brushes.Cyan, ptGOpp.X - 2, ptGOpp.Y - 2, 4, 4)
-                    g.FillEllipse(Brushes.Cyan, ptDOOpp.X - 2, ptDOOpp.Y - 2, 4, 4)
+                    g.FillEllipse(Brushes.Cyan, ptDOpp.X - 2, ptDOpp.Y - 2, 4, 4)
                 End Using
             End Using
         End Using

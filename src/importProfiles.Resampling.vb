@@ -1,14 +1,6 @@
 Partial Public Class importProfiles
     Inherits Form
 
-#Region "Declare Variables"
-    ' -- Variables profili sinistri --
-    ' ROOT
-    ' TIP
-
-#End Region
-
-
     ''' <summary>
     ''' Rotates a closed outline so it starts and ends at its largest-X point. With fewer than 2
     ''' points the same list is returned, not a copy.
@@ -327,16 +319,16 @@ Partial Public Class importProfiles
 
         ' CASO 2: Esiste anche Intradoxs (Controllato sempre sull'indice 1)
         If clistGcode.GetItemChecked(1) Then
-            Dim muratura = New List(Of Point3D)(src2)
+            Dim lowerPath = New List(Of Point3D)(src2)
             ' Both surfaces now end at max X, so the reversed lower surface starts where the upper
             ' one ends.
-            muratura.Reverse() ' Risaliamo da TE verso BE
+            lowerPath.Reverse() ' Risaliamo da TE verso BE
 
             If path.Count > 0 Then
-                ' Saltiamo il primo punto della muratura (TE) perché coincide con l'ultimo dell'extrados
-                path.AddRange(muratura.Skip(1))
+                ' Saltiamo il primo punto di lowerPath (TE) perché coincide con l'ultimo dell'extrados
+                path.AddRange(lowerPath.Skip(1))
             Else
-                path.AddRange(muratura)
+                path.AddRange(lowerPath)
             End If
         End If
 

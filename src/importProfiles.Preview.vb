@@ -16,10 +16,10 @@ Partial Public Class importProfiles
     Private Sub UpdateFinalPaths()
         If rootExtrados.Count = 0 OrElse tipExtrados.Count = 0 Then Return ' Wait until data is loaded
 
-        Dim L As Double = GetSafeDouble(txtWireLength.Text)
-        Dim W As Double = GetSafeDouble(txtWingLength.Text)
+        Dim wireLength As Double = GetSafeDouble(txtWireLength.Text)
+        Dim wingLength As Double = GetSafeDouble(txtWingLength.Text)
         Dim f_base As Double = GetSafeDouble(txtFeedRate.Text)
-        Dim Temp As Double = GetSafeDouble(txtTemperature.Text)
+        Dim temperature As Double = GetSafeDouble(txtTemperature.Text)
 
         ' --- 1. STOCK PARAMS ---
         Dim stockW As Double = GetSafeDouble(txtStockWidth.Text)
@@ -40,19 +40,19 @@ Partial Public Class importProfiles
         If f_base <= 0 Then f_base = 300
         ' A wing length that is not positive counts as the default span, 500, so xRel below stays
         ' finite.
-        If W <= 0 Then W = 500
-        ' A wire shorter than the wing is replaced by W + 10, so geoMarginX is at least 5 and xRel
-        ' never goes negative.
-        If L < W Then L = W + 10
+        If wingLength <= 0 Then wingLength = 500
+        ' A wire shorter than the wing is replaced by wingLength + 10, so geoMarginX is at least 5
+        ' and xRel never goes negative.
+        If wireLength < wingLength Then wireLength = wingLength + 10
 
         'test a stock placement with a centered template.
         If stockW <= 0 Then stockW = Math.Max(RootChord, TipChord)
 
         ' Calculate Geometric Margin to keep Root centered horizontally
-        Dim geoMarginX As Double = (L - W) / 2.0
-        ' Fraction of the wing length that lies between the wing end and each motor. Example: L
-        ' 1000, W 600 gives geoMarginX 200 and xRel 0.333.
-        Dim xRel As Double = geoMarginX / W
+        Dim geoMarginX As Double = (wireLength - wingLength) / 2.0
+        ' Fraction of the wing length that lies between the wing end and each motor. Example: wire
+        ' 1000, wing 600 gives geoMarginX 200 and xRel 0.333.
+        Dim xRel As Double = geoMarginX / wingLength
 
         ' 3. Proportional Speed Calculation
         Dim rootC As Double = Math.Max(RootChord, TipChord)
@@ -62,7 +62,7 @@ Partial Public Class importProfiles
             ' Raises the feed in proportion to chord taper and motor offset. Example: chords 200
             ' and 100, xRel 0.333 gives 1 + 0.5 * 0.333 = 1.167, so a base feed of 300 becomes
             ' 350. The rootC > 0 test avoids a division by zero when both chords are empty.
-            speedScale = 1.0 + ((rootC - tipC) / rootC * (geoMarginX / W))
+            speedScale = 1.0 + ((rootC - tipC) / rootC * (geoMarginX / wingLength))
         End If
 
         Dim f_preview As Double = f_base * speedScale
@@ -159,16 +159,16 @@ Partial Public Class importProfiles
             sb.AppendLine("%")
             sb.AppendLine("(--- Preview Mode ---)")
             sb.AppendLine(String.Format("(Generated: {0:yyyy-MM-dd HH:mm})", DateTime.Now))
-            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Wire Length: {0} mm) (Wing Length: {1} mm)", L, W))
+            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Wire Length: {0} mm) (Wing Length: {1} mm)", wireLength, wingLength))
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Root Chord: {0:F2} mm) (Tip Chord: {1:F2} mm)", RootChord, TipChord))
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Backsweep: {0} mm) (Dihedral: {1} deg)", backSweep, dihedral))
             sb.AppendLine("(--- Stock & Centering ---)")
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Stock Size: {0:F2} x {1:F2} mm)", stockW, stockH))
-            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Stock position from R/L motors: {0} mm)", (L - W) / 2.0))
+            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Stock position from R/L motors: {0} mm)", (wireLength - wingLength) / 2.0))
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Margins in stock: right/left={0} mm, bottom={1} mm)", stockRLMargin, stockBottomMargin))
 
             sb.AppendLine("(-------- hotwire --------)")
-            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Temperature: {0})", Temp))
+            sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Temperature: {0})", temperature))
             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "(Target Feedrate: {0} mm/min)", f_base))
             If feedRateMode = "G93" Then
                 sb.AppendLine("(Mode: G93 Inverse Time Feedrate)")
@@ -257,7 +257,7 @@ Partial Public Class importProfiles
                         ' --- HEATING & PHYSICAL ENTRY ---
                         ' M3 + G4 is treated as the actual started segment (0s = infinite speed),
                         ' the move to the physical start.
-                        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "M3 S{0:F0}", Temp))
+                        sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "M3 S{0:F0}", temperature))
                         ' A two-second dwell after M3. The preview parser adds no point for it.
                         sb.AppendLine("G4 P2")
                         sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "G1 F{0:F1}", f_preview))
@@ -411,7 +411,7 @@ Partial Public Class importProfiles
 
                     If activeCutsG.Count > 0 Then
                         sb.AppendLine("(SECTION:CUTOUTS)")
-                        sb.AppendLine(GenerateCutoutsGCode(activeCutsG, activeCutsD, stockH, f_preview, Temp, xRel))
+                        sb.AppendLine(GenerateCutoutsGCode(activeCutsG, activeCutsD, stockH, f_preview, temperature, xRel))
                     End If
                 End If
             End If

@@ -228,23 +228,23 @@ Public Class StepReader
 
             ' Only the lowest and highest planes are used. Curves averaging onto an intermediate
             ' plane, such as ones running along the span, are ignored.
-            Dim YRoot As Double = profilsTries.First()
-            Dim YTip As Double = profilsTries.Last()
-            envergurePhysique = Math.Abs(YTip - YRoot)
+            Dim ZRoot As Double = profilsTries.First()
+            Dim ZTip As Double = profilsTries.Last()
+            envergurePhysique = Math.Abs(ZTip - ZRoot)
 
             ' Text boxes are filled as soon as each value is known, so they keep it even if a
             ' later step fails.
             If importProfiles.txtWingLength IsNot Nothing Then importProfiles.txtWingLength.Text = envergurePhysique.ToString("F2")
 
             ' Circles are appended after assembling, so they are never chained onto open curves.
-            Dim rootCurves As List(Of List(Of Point3D)) = AssembleLoops(tempCurves(YRoot), Echantillonnage)
-            If tempCircles.ContainsKey(YRoot) Then
-                rootCurves.AddRange(tempCircles(YRoot))
+            Dim rootCurves As List(Of List(Of Point3D)) = AssembleLoops(tempCurves(ZRoot), Echantillonnage)
+            If tempCircles.ContainsKey(ZRoot) Then
+                rootCurves.AddRange(tempCircles(ZRoot))
             End If
 
-            Dim tipCurves As List(Of List(Of Point3D)) = AssembleLoops(tempCurves(YTip), Echantillonnage)
-            If tempCircles.ContainsKey(YTip) Then
-                tipCurves.AddRange(tempCircles(YTip))
+            Dim tipCurves As List(Of List(Of Point3D)) = AssembleLoops(tempCurves(ZTip), Echantillonnage)
+            If tempCircles.ContainsKey(ZTip) Then
+                tipCurves.AddRange(tempCircles(ZTip))
             End If
 
             If rootCurves.Count > 0 AndAlso tipCurves.Count > 0 Then
@@ -281,19 +281,19 @@ Public Class StepReader
                 ' ====================================================================
                 ' LA CORRECTION : On recrée un axe de navigation mathématique pur
                 Dim BordAttaqueRoot As Point3D = rootCurvesGrand.OrderBy(Function(p) p.X).First()
-                Dim regisTipRoot As Point3D = rootCurvesGrand.OrderByDescending(Function(p) p.X).First()
+                Dim BordFuiteRoot As Point3D = rootCurvesGrand.OrderByDescending(Function(p) p.X).First()
 
                 Dim BordAttaqueTip As Point3D = tipCurvesGrand.OrderBy(Function(p) p.X).First()
-                Dim regisTipTip As Point3D = tipCurvesGrand.OrderByDescending(Function(p) p.X).First()
+                Dim BordFuiteTip As Point3D = tipCurvesGrand.OrderByDescending(Function(p) p.X).First()
 
                 ' Sweep and dihedral are the X and Y offsets between the two leading points, taken
                 ' before any shift.
                 If importProfiles.txtBackSweep IsNot Nothing Then importProfiles.txtBackSweep.Text = (BordAttaqueTip.X - BordAttaqueRoot.X).ToString("F2")
                 If importProfiles.txtDihedral IsNot Nothing Then importProfiles.txtDihedral.Text = (BordAttaqueTip.Y - BordAttaqueRoot.Y).ToString("F2")
 
-                'ici on calcul le vrillage, on calcul l'angle entre la ligne bardattaque-registip en tip et root, ça donne le washout !
-                gWashout = Math.Atan2(regisTipTip.Y - BordAttaqueTip.Y, regisTipTip.X - BordAttaqueTip.X) -
-                           Math.Atan2(regisTipRoot.Y - BordAttaqueRoot.Y, regisTipRoot.X - BordAttaqueRoot.X)
+                'ici on calcul le vrillage, on calcul l'angle entre la ligne BordAttaque-BordFuite en tip et root, ça donne le washout !
+                gWashout = Math.Atan2(BordFuiteTip.Y - BordAttaqueTip.Y, BordFuiteTip.X - BordAttaqueTip.X) -
+                           Math.Atan2(BordFuiteRoot.Y - BordAttaqueRoot.Y, BordFuiteRoot.X - BordAttaqueRoot.X)
 
                 ' Washout is the tip chord angle minus the root chord angle, in radians, shown in
                 ' degrees. The trailing point always has the larger X, so each angle stays within
@@ -385,7 +385,7 @@ Public Class StepReader
         ' On one side, cutouts whose vertex centroids lie less than 1 apart are treated as
         ' duplicates. The one with fewer points is removed, and on equal counts the later one
         ' goes. Removal waits until the scan ends so the indices stay valid.
-        Dim resamplerUnPolygoneCarre = Sub(cuts As List(Of List(Of Point3D)))
+        Dim supprimerDoublonsCutouts = Sub(cuts As List(Of List(Of Point3D)))
                                            '------------------------------------------------------------------------------
                                            ' 1. EXTRACTION : Trouver les doublons (Plaques parfaites emboîtées)
                                            '------------------------------------------------------------------------------
@@ -411,8 +411,8 @@ Public Class StepReader
                                        End Sub
 
         ' On applique cette cure asséchante sur les deux côtés de l'aile
-        resamplerUnPolygoneCarre(rootCuts)
-        resamplerUnPolygoneCarre(tipCuts)
+        supprimerDoublonsCutouts(rootCuts)
+        supprimerDoublonsCutouts(tipCuts)
 
         ' 2. APPARIEMENT : chaque cutout du root avec le cutout du tip le plus proche
         For Each cutRoot As List(Of Point3D) In rootCuts

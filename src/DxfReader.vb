@@ -15,8 +15,8 @@ Public Class DxfReader
         Dim profileSampling As Double = importProfiles.profileSampling
         Dim result As New WingDxfData()
 
-        Dim mainProfileCandidates As New List(Of List(Of Point3D))
-        Dim secondaryCandidates As New List(Of List(Of Point3D))
+        Dim syncLines As New List(Of List(Of Point3D))
+        Dim profileCandidates As New List(Of List(Of Point3D))
         ' Liste des entités DXF non supportées
         Dim unsupportedTypes As New HashSet(Of String)
 
@@ -183,7 +183,7 @@ Public Class DxfReader
             If currentProfil.Count > 0 Then
                 Select Case layerName
                     Case "0", "PROFIL", "LAYER_0"
-                        secondaryCandidates.Add(currentProfil)
+                        profileCandidates.Add(currentProfil)
                     Case "1", "LAYER_1"
                         ' Normalize before adding. Rotation assigns a new list to the ByRef
                         ' argument, so adding first would store the unrotated list.
@@ -193,7 +193,7 @@ Public Class DxfReader
                         NormalizeCutout(currentProfil)
                         result.CutoutsExtrados.Add(currentProfil)
                     Case "3", "LAYER_3"
-                        mainProfileCandidates.Add(currentProfil)
+                        syncLines.Add(currentProfil)
                 End Select
             End If
         Next        
@@ -204,12 +204,12 @@ Public Class DxfReader
             MessageBox.Show(My.Resources.Resource.unsupportedEntity & String.Join(" : ", unsupportedTypes), "Import DXF", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
 
-        If secondaryCandidates.Count > 0 Then
+        If profileCandidates.Count > 0 Then
             ' Find the longest path by perimeter
             Dim maxPerim As Double = -1
             Dim maxIdx As Integer = 0
-            For i As Integer = 0 To secondaryCandidates.Count - 1
-                Dim p As Double = CalculatePerimeter(secondaryCandidates(i))
+            For i As Integer = 0 To profileCandidates.Count - 1
+                Dim p As Double = CalculatePerimeter(profileCandidates(i))
                 ' Strict comparison keeps the first path when perimeters are equal.
                 If p > maxPerim Then
                     maxPerim = p
@@ -217,14 +217,14 @@ Public Class DxfReader
                 End If
             Next
 
-            Dim mainPath As List(Of Point3D) = secondaryCandidates(maxIdx)
-            secondaryCandidates.RemoveAt(maxIdx)
+            Dim mainPath As List(Of Point3D) = profileCandidates(maxIdx)
+            profileCandidates.RemoveAt(maxIdx)
 
             result.MainProfile = ChainSegments(New List(Of List(Of Point3D)) From {mainPath}, New List(Of List(Of Point3D))())
 
             ' Optional: Add orphans to layer 1
-            If secondaryCandidates.Count > 0 AndAlso MessageBox.Show(String.Format(My.Resources.Resource.AddEntitiesToLayer1, secondaryCandidates.Count), "Import DXF", MessageBoxButtons.YesNo) = DialogResult.Yes Then
-                For Each o In secondaryCandidates
+            If profileCandidates.Count > 0 AndAlso MessageBox.Show(String.Format(My.Resources.Resource.AddEntitiesToLayer1, profileCandidates.Count), "Import DXF", MessageBoxButtons.YesNo) = DialogResult.Yes Then
+                For Each o In profileCandidates
                     NormalizeCutout(o)
                     result.Cutouts.Add(o)
                 Next
@@ -242,7 +242,7 @@ Public Class DxfReader
         End If
 
         ' --- Répartition des points de synchro sur le profil principal ---
-        ProcessAndDispatchSyncLines(result, mainProfileCandidates)
+        ProcessAndDispatchSyncLines(result, syncLines)
 
         Return result
     End Function
@@ -423,12 +423,12 @@ Public Class DxfReader
         Dim closestMainPoint As Point3D = Nothing
         Dim closestStart As Point3D = Nothing
         Dim closestEnd As Point3D = Nothing
-        Dim dMax As Double
+        Dim dMin As Double
 
         For Each syncPath In rawSyncLines
             ' 2. Déterminer si la ligne va plutôt vers l'Extrados ou l'Intrados
             ' On prend le point le plus proche sur le profil correspondant
-            dMax = Double.MaxValue
+            dMin = Double.MaxValue
 
             ' Only the two end points are tested; interior points are ignored. The nearer end
             ' chooses the profile point.
@@ -437,15 +437,15 @@ Public Class DxfReader
                 Dim dA As Double = GetMinDist(syncPath(0), data.MainProfile, closestStart)
                 Dim dB As Double = GetMinDist(syncPath.Last(), data.MainProfile, closestEnd)
                 closestMainPoint = If(dA < dB, closestStart, closestEnd)
-                dMax = Math.Min(dA, dB)
+                dMin = Math.Min(dA, dB)
             Else
                 ' Cas 2 : On a un seul point
-                dMax = GetMinDist(syncPath(0), data.MainProfile, closestMainPoint)
+                dMin = GetMinDist(syncPath(0), data.MainProfile, closestMainPoint)
             End If
 
             ' Sync lines whose nearest end is 2 units or more from the profile are dropped without
             ' any message.
-            If dMax < 2.0 Then ' La ligne touche ou est très proche du profil (Tolérance de 2 unités pour ignorer le bruit)
+            If dMin < 2.0 Then ' La ligne touche ou est très proche du profil (Tolérance de 2 unités pour ignorer le bruit)
                 ' Distance min de ce point vers l'extrados vs l'intrados
                 Dim dToExtrados = GetMinDist(closestMainPoint, extrados)
                 Dim dToIntrados = GetMinDist(closestMainPoint, intrados)

@@ -127,8 +127,8 @@ Partial Public Class importProfiles
             activeTipBot = tipExtrados
         End If
 
-        Dim startPathTop As New List(Of Point3D)
-        Dim startPathBot As New List(Of Point3D)
+        Dim startPathRoot As New List(Of Point3D)
+        Dim startPathTip As New List(Of Point3D)
         Dim extraLength As Double
 
         ' The cut starts safety mm to the left of the stock edge at X = 0.
@@ -136,34 +136,33 @@ Partial Public Class importProfiles
 
         If bSelectionTop = True Or bSelectionBottom = True Then
             If bSelectionTop = True AndAlso bSelectionBottom = True AndAlso bSelectionCutouts = True Then
-                ' startPathTop carries the root side and startPathBot the tip side. The two are
-                ' paired by index, and both start at X = -safety, level with their first profile
-                ' point.
-                startPathTop.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
-                startPathBot.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
+                ' The root and tip paths are paired by index, and both start at X = -safety, level
+                ' with their first profile point.
+                startPathRoot.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
+                startPathTip.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
 
-                BuildFullCyclePathWithCutouts(startPathTop, startPathBot)
+                BuildFullCyclePathWithCutouts(startPathRoot, startPathTip)
 
             ElseIf bSelectionTop = True AndAlso bSelectionBottom = True Then
-                startPathTop.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
-                startPathBot.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
+                startPathRoot.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
+                startPathTip.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
 
-                startPathTop.AddRange(BuildFullCyclePath(True))
-                startPathBot.AddRange(BuildFullCyclePath(False))
+                startPathRoot.AddRange(BuildFullCyclePath(True))
+                startPathTip.AddRange(BuildFullCyclePath(False))
 
             ElseIf bSelectionTop = True Then
-                startPathTop.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
-                startPathBot.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
+                startPathRoot.Add(New Point3D(extraLength, activeRootTop(0).Y, 0))
+                startPathTip.Add(New Point3D(extraLength, activeTipTop(0).Y, 0))
 
-                startPathTop.AddRange(activeRootTop)
-                startPathBot.AddRange(activeTipTop)
+                startPathRoot.AddRange(activeRootTop)
+                startPathTip.AddRange(activeTipTop)
 
             ElseIf bSelectionBottom = True Then
-                startPathTop.Add(New Point3D(extraLength, activeRootBot(0).Y, 0))
-                startPathBot.Add(New Point3D(extraLength, activeTipBot(0).Y, 0))
+                startPathRoot.Add(New Point3D(extraLength, activeRootBot(0).Y, 0))
+                startPathTip.Add(New Point3D(extraLength, activeTipBot(0).Y, 0))
 
-                startPathTop.AddRange(activeRootBot)
-                startPathBot.AddRange(activeTipBot)
+                startPathRoot.AddRange(activeRootBot)
+                startPathTip.AddRange(activeTipBot)
 
             End If
         End If
@@ -267,17 +266,17 @@ Partial Public Class importProfiles
         sb.AppendLine("G94")
         sb.AppendLine("M5 (Heater OFF)")
 
-        If startPathTop.Count > 0 Then
+        If startPathRoot.Count > 0 Then
             ' Points beyond the shorter list are dropped, so root and tip must have matching
             ' counts to cut the whole profile.
-            Dim steps As Integer = Math.Min(startPathTop.Count, startPathBot.Count)
+            Dim steps As Integer = Math.Min(startPathRoot.Count, startPathTip.Count)
 
             For i As Integer = 0 To steps - 1
-                Dim vPXY_X = startPathTop(i).X + (startPathTop(i).X - startPathBot(i).X) * spanToChordRatio
-                Dim vPXY_Y = startPathTop(i).Y + (startPathTop(i).Y - startPathBot(i).Y) * spanToChordRatio
+                Dim vPXY_X = startPathRoot(i).X + (startPathRoot(i).X - startPathTip(i).X) * spanToChordRatio
+                Dim vPXY_Y = startPathRoot(i).Y + (startPathRoot(i).Y - startPathTip(i).Y) * spanToChordRatio
 
-                Dim vPX_X = startPathBot(i).X + (startPathBot(i).X - startPathTop(i).X) * spanToChordRatio
-                Dim vPY_Y = startPathBot(i).Y + (startPathBot(i).Y - startPathTop(i).Y) * spanToChordRatio
+                Dim vPX_X = startPathTip(i).X + (startPathTip(i).X - startPathRoot(i).X) * spanToChordRatio
+                Dim vPY_Y = startPathTip(i).Y + (startPathTip(i).Y - startPathRoot(i).Y) * spanToChordRatio
 
                 If i = 0 Then
                     sb.AppendLine("(motion to stock entry safe)")
@@ -293,11 +292,11 @@ Partial Public Class importProfiles
                     ' With a single-point path this falls back to index 0 instead of going out of
                     ' range.
                     Dim iNext As Integer = Math.Min(1, steps - 1)
-                    Dim vPNextXY_X = startPathTop(iNext).X + (startPathTop(iNext).X - startPathBot(iNext).X) * spanToChordRatio
-                    Dim vPNextXY_Y = startPathTop(iNext).Y + (startPathTop(iNext).Y - startPathBot(iNext).Y) * spanToChordRatio
+                    Dim vPNextXY_X = startPathRoot(iNext).X + (startPathRoot(iNext).X - startPathTip(iNext).X) * spanToChordRatio
+                    Dim vPNextXY_Y = startPathRoot(iNext).Y + (startPathRoot(iNext).Y - startPathTip(iNext).Y) * spanToChordRatio
 
-                    Dim vPNextX_X = startPathBot(iNext).X + (startPathBot(iNext).X - startPathTop(iNext).X) * spanToChordRatio
-                    Dim vPNextY_Y = startPathBot(iNext).Y + (startPathBot(iNext).Y - startPathTop(iNext).Y) * spanToChordRatio
+                    Dim vPNextX_X = startPathTip(iNext).X + (startPathTip(iNext).X - startPathRoot(iNext).X) * spanToChordRatio
+                    Dim vPNextY_Y = startPathTip(iNext).Y + (startPathTip(iNext).Y - startPathRoot(iNext).Y) * spanToChordRatio
 
                     If bSelectionTop = True Then
                         ' Lead-in: the wire goes entry length to the left of the second point,
@@ -325,10 +324,10 @@ Partial Public Class importProfiles
                         ' The segment length is measured across all four axes at motor-plane
                         ' coordinates. F = feed / length makes each segment take length / feed
                         ' minutes. Example: 2 mm at 340 gives F170.0000.
-                        Dim dist = Math.Sqrt((vPXY_X - (startPathTop(i - 1).X + (startPathTop(i - 1).X - startPathBot(i - 1).X) * spanToChordRatio)) ^ 2 +
-                                        (vPXY_Y - (startPathTop(i - 1).Y + (startPathTop(i - 1).Y - startPathBot(i - 1).Y) * spanToChordRatio)) ^ 2 +
-                                        (vPX_X - (startPathBot(i - 1).X + (startPathBot(i - 1).X - startPathTop(i - 1).X) * spanToChordRatio)) ^ 2 +
-                                        (vPY_Y - (startPathBot(i - 1).Y + (startPathBot(i - 1).Y - startPathTop(i - 1).Y) * spanToChordRatio)) ^ 2)
+                        Dim dist = Math.Sqrt((vPXY_X - (startPathRoot(i - 1).X + (startPathRoot(i - 1).X - startPathTip(i - 1).X) * spanToChordRatio)) ^ 2 +
+                                        (vPXY_Y - (startPathRoot(i - 1).Y + (startPathRoot(i - 1).Y - startPathTip(i - 1).Y) * spanToChordRatio)) ^ 2 +
+                                        (vPX_X - (startPathTip(i - 1).X + (startPathTip(i - 1).X - startPathRoot(i - 1).X) * spanToChordRatio)) ^ 2 +
+                                        (vPY_Y - (startPathTip(i - 1).Y + (startPathTip(i - 1).Y - startPathRoot(i - 1).Y) * spanToChordRatio)) ^ 2)
 
                         ' Zero-length segments would divide by almost zero, so they get a fixed F
                         ' instead.
@@ -370,11 +369,11 @@ Partial Public Class importProfiles
                             ' along the entry lead-in and ends at X = -safety instead of leaving
                             ' to the right.
                             Dim iNext As Integer = Math.Min(1, steps - 1)
-                            Dim vPNextXY_X = startPathTop(iNext).X + (startPathTop(iNext).X - startPathBot(iNext).X) * spanToChordRatio
-                            Dim vPNextXY_Y = startPathTop(iNext).Y + (startPathTop(iNext).Y - startPathBot(iNext).Y) * spanToChordRatio
+                            Dim vPNextXY_X = startPathRoot(iNext).X + (startPathRoot(iNext).X - startPathTip(iNext).X) * spanToChordRatio
+                            Dim vPNextXY_Y = startPathRoot(iNext).Y + (startPathRoot(iNext).Y - startPathTip(iNext).Y) * spanToChordRatio
 
-                            Dim vPNextX_X = startPathBot(iNext).X + (startPathBot(iNext).X - startPathTop(iNext).X) * spanToChordRatio
-                            Dim vPNextY_Y = startPathBot(iNext).Y + (startPathBot(iNext).Y - startPathTop(iNext).Y) * spanToChordRatio
+                            Dim vPNextX_X = startPathTip(iNext).X + (startPathTip(iNext).X - startPathRoot(iNext).X) * spanToChordRatio
+                            Dim vPNextY_Y = startPathTip(iNext).Y + (startPathTip(iNext).Y - startPathRoot(iNext).Y) * spanToChordRatio
                             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "X{0:F3} Y{1:F3} A{2:F3} Z{3:F3}", vPNextXY_X - GetSafeDouble(txtEntryLength.Text), vPNextXY_Y + GetSafeDouble(txtEntryLength.Text) * Math.Tan(GetSafeDouble(txtEntryAngle.Text) * Math.PI / 180), vPNextX_X - GetSafeDouble(txtEntryLength.Text), vPNextY_Y + GetSafeDouble(txtEntryLength.Text) * Math.Tan(GetSafeDouble(txtEntryAngle.Text) * Math.PI / 180)))
                             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "X{0:F3} Y{1:F3} A{2:F3} Z{3:F3}", vPNextXY_X - GetSafeDouble(txtEntryLength.Text), vPNextXY_Y, vPNextX_X - GetSafeDouble(txtEntryLength.Text), vPNextY_Y))
                             sb.AppendLine(String.Format(CultureInfo.InvariantCulture, "X{0:F3}  A{1:F3} ", -safety, -safety))

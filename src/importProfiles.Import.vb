@@ -510,9 +510,9 @@ Partial Public Class importProfiles
         Dim TargetX = pts.Max(Function(p) p.X)
 
         ' 4. Retourner la distance à l'origine du point situé à la corde
-        Dim laByFromOrigin = pts.First(Function(p) p.X = TargetX)
+        Dim trailingPoint = pts.First(Function(p) p.X = TargetX)
 
-        Return Math.Sqrt(laByFromOrigin.X ^ 2 + laByFromOrigin.Y ^ 2)
+        Return Math.Sqrt(trailingPoint.X ^ 2 + trailingPoint.Y ^ 2)
     End Function
 
     ' CONVERSION DE LA VIRGULE EN POINT

@@ -39,7 +39,7 @@ Public Class StepReader
                 dictSimple(match.Groups(1).Value) = match.Groups(2).Value.ToUpper()
             Next
 
-            ' PHASE B : EXTRACTION DES VRAIS POINTS 3D (Comme dans ExtractCartesianPoints.vb)
+            ' EXTRACTION DES VRAIS POINTS 3D
             For Each idPoint As String In dictSimple.Keys
                 Dim ctnPoint As String = dictSimple(idPoint)
                 If ctnPoint.Contains("CARTESIAN_POINT") Then
@@ -60,7 +60,7 @@ Public Class StepReader
             Next
 
             ' ====================================================================
-            ' ÉTAPE 3 : ALGORITHME DE CONSTRUCTION DES CONTOURS (LE BON)
+            ' ÉTAPE 3 : ALGORITHME DE CONSTRUCTION DES CONTOURS
             ' ====================================================================
             Dim tempCurves As New Dictionary(Of Double, List(Of List(Of Point3D)))
             Dim tempCircles As New Dictionary(Of Double, List(Of List(Of Point3D)))
@@ -279,7 +279,7 @@ Public Class StepReader
                     cutoutsTipGrand = rootCurves
                 End If
                 ' ====================================================================
-                ' LA CORRECTION : On recrée un axe de navigation mathématique pur
+                ' On recrée un axe de navigation mathématique pur
                 Dim BordAttaqueRoot As Point3D = rootCurvesGrand.OrderBy(Function(p) p.X).First()
                 Dim BordFuiteRoot As Point3D = rootCurvesGrand.OrderByDescending(Function(p) p.X).First()
 

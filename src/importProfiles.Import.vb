@@ -384,7 +384,7 @@ Partial Public Class importProfiles
         UpdateFinalPaths()
     End Sub
 
-    ' --- 3. DECOUPE DU KERF CORRIGÉE (VERSION INTERNE - LISTE FERMÉE) ---
+    ' --- DECOUPE DU KERF (VERSION INTERNE - LISTE FERMÉE) ---
     Private Function ApplyKerfToCutoutOLD(originalPath As List(Of Point3D), kerf As Double) As List(Of Point3D)
         ' Zero or negative kerf, or fewer than three points, returns an unchanged copy.
         If kerf <= 0.0 OrElse originalPath.Count < 3 Then

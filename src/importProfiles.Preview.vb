@@ -401,7 +401,7 @@ Partial Public Class importProfiles
                 Next
             End If
 
-            ' --- PHASE 2 : CUTOUTS (Smart Blocks) ---
+            ' --- CUTOUTS (Smart Blocks) ---
             If hasCuts Then
                 ' If NOT full sandwich, continuous blocks are stand-alone
                 If Not (hasTop AndAlso hasBottom) Then

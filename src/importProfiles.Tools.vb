@@ -23,8 +23,8 @@ Partial Public Class importProfiles
             Dim ci As CultureInfo = CultureInfo.InvariantCulture
 
             'calcul du chord pour la fermeture
-            Dim xMin As Double = 0, yFirst As Double = 0
-            Dim xMax As Double = 0, yLast As Double = 0
+            Dim xFirst As Double = 0, yFirst As Double = 0
+            Dim xLast As Double = 0, yLast As Double = 0
             Dim firstDone As Boolean = False
 
             Dim lines As String() = File.ReadAllLines(fullPath)
@@ -48,11 +48,11 @@ Partial Public Class importProfiles
 
                         'calcul du chord pour la fermeture
                         If Not firstDone Then
-                            xMin = x_brut ' Le premier point est le bord d'attaque (X=0)
+                            xFirst = x_brut ' Le premier point est le bord d'attaque (X=0)
                             yFirst = y_brut
                             firstDone = True
                         End If
-                        xMax = x_brut ' Le dernier point lu est le bord de fuite
+                        xLast = x_brut ' Le dernier point lu est le bord de fuite
                         yLast = y_brut
 
                         polylineVertices.Add(New Polyline2DVertex(x_brut, y_brut))
@@ -64,11 +64,11 @@ Partial Public Class importProfiles
             If polylineVertices.Count > 1 Then
 
                 'calcul du chord pour la fermeture
-                Dim chord As Double = ((xMin + xMax) / 2)
+                Dim xAvg As Double = ((xFirst + xLast) / 2)
                 Dim yAvg = (yFirst + yLast) / 2
                 ' On déplace la pointe vers l'extérieur (Droite pour l'intrados)
                 ' On garde l'Y moyen pour ne pas toucher l'épaisseur du bord de fuite
-                Dim xTip As Double = chord + 0.01
+                Dim xTip As Double = xAvg + 0.01
                 ' Closing vertex at the midpoint of the first and last points, moved 0.01 in x.
                 ' Example: ends (100, 0.2) and (100, -0.2) give (100.01, 0). The closed outline
                 ' then runs last point, this vertex, first point.

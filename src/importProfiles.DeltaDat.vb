@@ -26,7 +26,6 @@ Partial Public Class importProfiles
         VerifierOrdreProfils(rootExtParR, rootIntParR, tipExtParR, tipIntParR)
 
         ' 3. Calcul des paramètres de projection
-        Dim angleRadians As Double = fleche * Math.PI / 180
         ' This relies on point order after rotation. The order is checked above before it is used
         ' here.
         Dim LAileProjetee As Double = tipExtParR.Last().Z - rootExtParR.First().Z

@@ -317,21 +317,21 @@ Partial Public Class importProfiles
     End Function
 
     Private Sub DeltaWingFromLE_Click(sender As Object, e As EventArgs) Handles DeltaWingFromLE.Click
-        Dim flecheDegrees As Double = 0
+        Dim flecheMm As Double = 0
 
         ' Commas become dots before parsing with the invariant culture, so "12.5" and "12,5" both
         ' read as 12.5 whatever the system's decimal separator.
-        If txtBackSweep IsNot Nothing AndAlso Double.TryParse(txtBackSweep.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, flecheDegrees) Then
+        If txtBackSweep IsNot Nothing AndAlso Double.TryParse(txtBackSweep.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, flecheMm) Then
 
-            Dim flecheArrondie As Double = 0
+            Dim envergure As Double = 0
             ' A blank or invalid length leaves 0, and the angle then stays 0.
-            Double.TryParse(txtWingLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, flecheArrondie)
+            Double.TryParse(txtWingLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, envergure)
 
             ' Calcul de l’angle du Leading Edge
             Dim angleLEDegrees As Double = 0
-            If flecheArrondie > 0 Then
+            If envergure > 0 Then
                 ' Example: 200 over 400 gives atan(0.5) ≈ 26.57°.
-                angleLEDegrees = Math.Atan(flecheDegrees / flecheArrondie) * (180 / Math.PI)
+                angleLEDegrees = Math.Atan(flecheMm / envergure) * (180 / Math.PI)
             End If
 
             ' Curseur d’attente

@@ -84,12 +84,12 @@ Partial Public Class importProfiles
         Dim periOrigTip = GetPerimeter(tipPointsOriginal)
         ' Ratio of the unkerfed perimeters. It falls back to 1 when the root perimeter is 0, which
         ' keeps deltaKerf at 0.
-        Dim scaleFLines As Double = If(periOrigRoot > 0, periOrigTip / periOrigRoot, 1.0)
+        Dim perimeterRatio As Double = If(periOrigRoot > 0, periOrigTip / periOrigRoot, 1.0)
 
         Dim deltaKerf As Double = 0
         ' Skipped near a ratio of 1 to avoid dividing by almost zero. Example: lKerf 1, rKerf 1.2,
         ' ratio 0.8 give deltaKerf = 0.2 / -0.2 = -1.
-        If Math.Abs(1 - scaleFLines) > 0.0001 Then deltaKerf = (rKerf - lKerf) / (scaleFLines - 1)
+        If Math.Abs(1 - perimeterRatio) > 0.0001 Then deltaKerf = (rKerf - lKerf) / (perimeterRatio - 1)
 
         ' Only pairs up to the shorter list are kerfed and resampled; extra cutouts on one side
         ' pass through unchanged.
@@ -331,26 +331,26 @@ Partial Public Class importProfiles
 
 
         ' Determine the global shift based on all profiles
-        Dim stockW As Double = bottomM - Math.Min(If(syMin = Double.MaxValue, 0, syMin), If(syTipMin = Double.MaxValue, 0, syTipMin))
+        Dim shiftY As Double = bottomM - Math.Min(If(syMin = Double.MaxValue, 0, syMin), If(syTipMin = Double.MaxValue, 0, syTipMin))
 
         ' --- APPLICATION OF OFFSETS TO PROFILES ---
-        OffsetPoints(rootExtrados, stockM, stockW)
-        OffsetPoints(rootIntrados, stockM, stockW)
-        OffsetCutoutsList(rootCutouts, stockM, stockW)
-        OffsetCutoutsList(rootCutoutsExtrados, stockM, stockW)
+        OffsetPoints(rootExtrados, stockM, shiftY)
+        OffsetPoints(rootIntrados, stockM, shiftY)
+        OffsetCutoutsList(rootCutouts, stockM, shiftY)
+        OffsetCutoutsList(rootCutoutsExtrados, stockM, shiftY)
 
         ' Sweep and dihedral are added only to the tip, as X and Y offsets relative to the root.
-        OffsetPoints(tipExtrados, stockM + bSweep, stockW + dihedral)
-        OffsetPoints(tipIntrados, stockM + bSweep, stockW + dihedral)
-        OffsetCutoutsList(tipCutouts, stockM + bSweep, stockW + dihedral)
-        OffsetCutoutsList(tipCutoutsExtrados, stockM + bSweep, stockW + dihedral)
+        OffsetPoints(tipExtrados, stockM + bSweep, shiftY + dihedral)
+        OffsetPoints(tipIntrados, stockM + bSweep, shiftY + dihedral)
+        OffsetCutoutsList(tipCutouts, stockM + bSweep, shiftY + dihedral)
+        OffsetCutoutsList(tipCutoutsExtrados, stockM + bSweep, shiftY + dihedral)
 
         ' Sync markers take the same offsets as their profiles so they stay on them in the
         ' preview.
-        OffsetPoints(syncRootExt, stockM, stockW)
-        OffsetPoints(syncRootInt, stockM, stockW)
-        OffsetPoints(syncTipExt, stockM + bSweep, stockW + dihedral)
-        OffsetPoints(syncTipInt, stockM + bSweep, stockW + dihedral)
+        OffsetPoints(syncRootExt, stockM, shiftY)
+        OffsetPoints(syncRootInt, stockM, shiftY)
+        OffsetPoints(syncTipExt, stockM + bSweep, shiftY + dihedral)
+        OffsetPoints(syncTipInt, stockM + bSweep, shiftY + dihedral)
 
         ' --- SEGMENTED G-CODE PATH GENERATION ---
         pathRoot.Clear() : pathTip.Clear()
